@@ -1,0 +1,51 @@
+Partial Class frmToolbox
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents cmdCancel As System.Windows.Forms.Button
+    Friend WithEvents pbrStatus As System.Windows.Forms.ProgressBar
+    Friend WithEvents lblStatus As System.Windows.Forms.Label
+    Friend WithEvents picJalneDex As System.Windows.Forms.PictureBox
+    Friend WithEvents TimerStart As System.Windows.Forms.Timer
+    Friend WithEvents TimerClose As System.Windows.Forms.Timer
+    Friend WithEvents lblStart As System.Windows.Forms.Label
+    Friend WithEvents lblVersion As System.Windows.Forms.Label
+    Friend WithEvents grpBackupType As System.Windows.Forms.GroupBox
+    Friend WithEvents optBackupAutomatic As System.Windows.Forms.RadioButton
+    Friend WithEvents optBackupManually As System.Windows.Forms.RadioButton
+    Friend WithEvents pnlData As System.Windows.Forms.Panel
+    Friend WithEvents chkDataFolder2 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkDataFolder1 As System.Windows.Forms.CheckBox
+    Friend WithEvents lblDataBackupLast As System.Windows.Forms.Label
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label16 As System.Windows.Forms.Label
+    Friend WithEvents chkDataBackupOnline As System.Windows.Forms.CheckBox
+    Friend WithEvents chkDataBackupLocal As System.Windows.Forms.CheckBox
+    Friend WithEvents cmdDataFolder2 As System.Windows.Forms.Button
+    Friend WithEvents cmdDataFolder1 As System.Windows.Forms.Button
+    Friend WithEvents txtDataFolder2 As System.Windows.Forms.TextBox
+    Friend WithEvents txtDataFolder1 As System.Windows.Forms.TextBox
+    Friend WithEvents pnlFile As System.Windows.Forms.Panel
+    Friend WithEvents chkFileFolder2 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkFileFolder1 As System.Windows.Forms.CheckBox
+    Friend WithEvents cmdFileFolder2 As System.Windows.Forms.Button
+    Friend WithEvents cmdFileFolder1 As System.Windows.Forms.Button
+    Friend WithEvents txtFileFolder2 As System.Windows.Forms.TextBox
+    Friend WithEvents txtFileFolder1 As System.Windows.Forms.TextBox
+    Friend WithEvents cmbLocalFileBackupInterval As System.Windows.Forms.ComboBox
+    Friend WithEvents cmbOnlineFileBackupInterval As System.Windows.Forms.ComboBox
+    Friend WithEvents chkFileBackupOnline As System.Windows.Forms.CheckBox
+    Friend WithEvents chkFileBackupLocal As System.Windows.Forms.CheckBox
+    Friend WithEvents lblFileBackupLast As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents BackupTime As System.Windows.Forms.DateTimePicker
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents txtUserPwd As System.Windows.Forms.TextBox
+    Friend WithEvents txtUserId As System.Windows.Forms.TextBox
+    Friend WithEvents cmdTaskDelete As System.Windows.Forms.Button
+    Friend WithEvents cmdTaskCreate As System.Windows.Forms.Button
+    Friend WithEvents cmdTaskSchd As System.Windows.Forms.Button
+    Friend WithEvents cmdDataFolder2Clear As System.Windows.Forms.Button
+End Class
