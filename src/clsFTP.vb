@@ -1,5 +1,14 @@
 Imports Xceed.Ftp
 
+''' <summary>
+''' The FTP authentication methods as cs5.ini [csbu] ftpAuthenticationMethod stores them.
+''' </summary>
+Public Enum FtpCSFTPAuthType
+    auNone = AuthenticationMethod.None
+    auSsl = AuthenticationMethod.Ssl
+    auTls = AuthenticationMethod.Tls
+End Enum
+
 Public Class clsFTP
 
     ''' <summary>

@@ -76,7 +76,7 @@ Partial Public Class frmToolbox
                 pnlFile.Enabled = False
                 lblStart.Text = ""
 
-            ElseIf fsProcessing = FormState.fsDisable Then
+            ElseIf fsProcessing = FormState.fsStarting Then
                 grpBackupType.Enabled = False
                 pnlData.Enabled = False
                 pnlFile.Enabled = False

@@ -1,7 +1,6 @@
-Module modGlobal
+Partial Module modGlobal
     Public gLogFileName As String
     Public bInteractive As Boolean = False, bKeyUpdateOk As Boolean = False, sConnectionString As String
-    Public gBackupLogId As Integer
     Public gCommandTimeout As Integer     '--Load from cs5.ini
     Public Const sPIDsa As String = "<SQL_SA_PASSWORD>"
     Public Const sPID As String = "<SQL_USER_PASSWORD>"

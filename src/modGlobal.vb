@@ -2,9 +2,8 @@ Option Compare Binary
 Option Explicit On
 Option Strict On
 
-Module modGlobal
+Partial Module modGlobal
 
-    Public gCommandTimeout As Integer
     Public gBackupLogId As Long
     Public gDBBackupCompletedYN As Boolean
 

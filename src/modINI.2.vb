@@ -1,4 +1,4 @@
-Module modINI
+Partial Module modINI
     '=====================================================================================================================
     Public Function IniSettingRead(ByVal sSection As String, ByVal sKeyName As String, Optional ByVal sIniFileName As String = gIniFileName) As String
         Const PROCNAME As String = "IniSettingRead"

@@ -2,7 +2,7 @@ Option Compare Binary
 Option Explicit On
 Option Strict On
 
-Module modINI
+Partial Module modINI
 
 #Region "** Holders for the INI values"
 
@@ -50,86 +50,6 @@ Module modINI
         Exit Function
 
     End Function
-
-#End Region
-
-#Region "** IniSettingRead method"
-
-    Public Function IniSettingRead(ByVal strSection As String, _
-                                   ByVal sKey As String, ByVal strININame As String) As String
-
-        '--------------------------------------------------------------------------------------
-        ' Procedure : IniSettingRead
-        ' Purpose   : Read from the charting INI file(barch.ini)
-        '--------------------------------------------------------------------------------------
-
-        strTempString = ""
-
-        Try
-
-            Case_Proper(strSection)
-
-            strTempString = New String(Chr(0), 256)
-
-            Dim strAppPath As String = System.Windows.Forms.Application.StartupPath
-
-            GetPrivateProfileString(strSection, sKey, "", strTempString, strTempString.Length, strAppPath & "\" & strININame)
-
-            ' Copy the null-terminated string into a String
-            IniSettingRead = Mid(strTempString, 1, InStr(strTempString, Chr(0)) - 1)
-
-            ' Reset the variable
-            strTempString = ""
-
-            Exit Function
-
-        Catch ex As Exception
-
-            _fenrobexError.fenrobexErr(Err.Number, Err.Description, vbCritical, "", "")
-
-            strTempString = ""      ' Make sure it is empty
-            IniSettingRead = ""     ' Return an empty string
-
-            Exit Function
-
-        End Try
-
-    End Function
-
-#End Region
-
-#Region "** IniSettingWrite method"
-
-    Public Sub IniSettingWrite(ByVal strSection As String, _
-                               ByVal strKey As String, _
-                               ByVal strValue As String, _
-                               ByVal strININame As String)
-
-        '--------------------------------------------------------------------------------------
-        ' Procedure : IniSettingWrite
-        ' Purpose   : Write to the charting INI file(barch.ini)
-        '--------------------------------------------------------------------------------------
-
-        Try
-
-            Case_Proper(strSection)
-
-            Dim strAppPath As String = System.Windows.Forms.Application.StartupPath
-
-            ' Write the info out
-            WritePrivateProfileString(strSection, strKey, strValue, strAppPath & "\" & strININame)
-
-            Exit Sub
-
-        Catch ex As Exception
-
-            _fenrobexError.fenrobexErr(Err.Number, Err.Description, vbCritical, "", "")
-
-            Exit Sub
-
-        End Try
-
-    End Sub
 
 #End Region
 

@@ -342,4 +342,29 @@ Namespace ca.jalnedex.support
         End Property
     End Class
     
+    Public Delegate Sub CustDemoCompletedEventHandler(ByVal sender As Object, ByVal e As CustDemoCompletedEventArgs)
+    
+    Public Delegate Sub CustSerialCompletedEventHandler(ByVal sender As Object, ByVal e As CustSerialCompletedEventArgs)
+    
+    Public Delegate Sub VersionCompletedEventHandler(ByVal sender As Object, ByVal e As VersionCompletedEventArgs)
+    
+    Public Delegate Sub RegLogCompletedEventHandler(ByVal sender As Object, ByVal e As RegLogCompletedEventArgs)
+    
+    Public Delegate Sub RegLogByUserCompletedEventHandler(ByVal sender As Object, ByVal e As RegLogByUserCompletedEventArgs)
+    
+    Public Delegate Sub RegCompCompletedEventHandler(ByVal sender As Object, ByVal e As RegCompCompletedEventArgs)
+    
+    Public Delegate Sub MsgGetCompletedEventHandler(ByVal sender As Object, ByVal e As MsgGetCompletedEventArgs)
+    
+    Public Delegate Sub MsgReadCompletedEventHandler(ByVal sender As Object, ByVal e As MsgReadCompletedEventArgs)
+    
+    Public Delegate Sub genKeysCompletedEventHandler(ByVal sender As Object, ByVal e As genKeysCompletedEventArgs)
+    
+    Public Delegate Sub HotFixGetCompletedEventHandler(ByVal sender As Object, ByVal e As HotFixGetCompletedEventArgs)
+    
+    Public Delegate Sub HotFixReadCompletedEventHandler(ByVal sender As Object, ByVal e As HotFixReadCompletedEventArgs)
+    
+    Public Delegate Sub GetRegMsgCompletedEventHandler(ByVal sender As Object, ByVal e As GetRegMsgCompletedEventArgs)
+    
+    Public Delegate Sub RegMsgReadCompletedEventHandler(ByVal sender As Object, ByVal e As RegMsgReadCompletedEventArgs)
 End Namespace
