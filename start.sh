@@ -4,8 +4,12 @@ set -euo pipefail
 top="$(cd "$(dirname "$0")" && pwd)"
 dotnet build "$top/src/SyneTec.vbproj" -nologo -v q
 out="$top/src/bin/Debug/net48"
-# cs5.ini sits beside the program; the SQL Server machine named in it is this machine.
-sed -i "s/^SQLServerMachine=.*/SQLServerMachine=$(hostname)\r/" "$out/cs5.ini"
+# The SQL Server, FTP server and SMTP sink stand-ins; their data stays in run/.
+bash "$top/stubs/servers.sh" "$top/run"
+# cs5.ini sits beside the program: the SQL Server machine is this machine, the backup path a
+# folder of run/.
+sed -i -e "s|^SQLServerMachine=.*|SQLServerMachine=$(hostname)\r|" \
+  -e "s|^BackupPath=.*|BackupPath=$top/run/DocRoot/Backups/\r|" "$out/cs5.ini"
 export MONO_IOMAP=all WINDIR="$out" LD_LIBRARY_PATH="$out${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 cd "$out"
 exec xvfb-run -a -s "-screen 0 1280x1024x24" mono SyneTec.exe "$@"

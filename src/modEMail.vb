@@ -73,7 +73,13 @@ Module modEMail
 				' Instantiate a new instance of the SmtpClient class
 				Using mySmtpClient As New SmtpClient(c_host, CInt(c_port))
 					mySmtpClient.Credentials = New System.Net.NetworkCredential(c_userName, c_userPassword)
-					mySmtpClient.Send(eMail)
+					Try
+						mySmtpClient.Send(eMail)
+					Finally
+						' Under Mono, disposing the message leaves attached files open; this releases the
+						' log file that is attached, so logging can go on.
+						eMail.Attachments.Dispose()
+					End Try
 				End Using
 			End Using
 
