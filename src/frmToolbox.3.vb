@@ -438,8 +438,7 @@ Partial Public Class frmToolbox
 
         SecondPass = ""
 
-        ' "yyyyMMdd.HHmmss" is 15 characters, the length the cleanup in Finally reads back out of
-        ' the file name.
+        ' The run's stamp, "yyyyMMdd.HHmmss"; the cleanup in Finally deletes its files.
         Dim sTimeStamp As String = Format(Now, "yyyyMMdd.HHmmss")
 
         Try
@@ -482,11 +481,6 @@ Partial Public Class frmToolbox
             _fenrobexGeneral.LogEntryAdd("Second pass completed, with errors.", ex)
         Finally
             If Not (sBackupFileName & "" = "") Then
-                ' The stamp is read back from the backup file name: 15 characters starting just
-                ' after the first dot, matching the "yyyyMMdd.HHmmss" layout (8 digits, a dot, 6
-                ' digits). This holds only while the name has no dot before the stamp. With no dot
-                ' at all, InStr gives 0 and the read starts at the first character.
-                sTimeStamp = Mid(Path.GetFileName(sBackupFileName), InStr(Path.GetFileName(sBackupFileName), ".") + 1, 15)
                 ' Deletes every file in the backup folder whose name carries this stamp, except
                 ' the encrypted .cs5 output. The raw backup and the intermediate zip are removed
                 ' whether the pass succeeded or failed.

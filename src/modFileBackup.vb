@@ -90,8 +90,8 @@ Module modFileBackup
                 Case "day"
                     GetFileBackupStartDate = #1/1/1990#
                 Case "week"
-                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= 1 Then
-                        'Always back the whole week's data up together (From Sunday to Saturday).
+                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= 7 Then
+                        'Back everything up once the last full backup is a week old.
                         GetFileBackupStartDate = #1/1/1990#
                     End If
                 Case "mo"
@@ -679,6 +679,7 @@ Module modFileBackup
                         If EncDataFile(sFileName, False, sIntervalExt) Then
 
                             sFileName = sFileName & "." & sIntervalExt
+                            LogBackupUpdate(gBackupLogId, "FileZipFileName", Path.GetFileName(sFileName))
 
                             LogEntryAdd(vbTab & "Local file backup completed successfully.")
 
@@ -828,7 +829,7 @@ Module modFileBackup
             'Get the number of backup files to keep locally for the specified daily, weekly,
             'monthly and quarterly schedules.
 
-            sSQL = "SELECT tblTypeBackupInterval.BackupFileExt, tblTypeBackupInterval.FileRetentionNum "
+            sSQL = "SELECT tblTypeBackupInterval.BackupIntervalTypeCode, tblTypeBackupInterval.FileRetentionNum "
             sSQL += "FROM tblTypeBackupInterval "
 
             Using cn As New SqlConnection(fenrobexSQLODBC(""))
@@ -845,7 +846,7 @@ Module modFileBackup
                                     sSQL = "SELECT tblBackupLog.FileZipFileName "
                                     sSQL += "FROM tblBackupLog "
                                     sSQL += "WHERE ((tblBackupLog.FileZipIntervalType = @FileZipIntervalType) "
-                                    sSQL += "AND (tblBackupLog.BackupLogId NOT IN (SELECT TOP (@NumFilesToKeep) tblBackupLog.BackupLogId FROM tblBackupLog WHERE ((tblBackupLog.FileZipIntervalType = @FileZipIntervalType))))) "
+                                    sSQL += "AND (tblBackupLog.BackupLogId NOT IN (SELECT TOP (@NumFilesToKeep) tblBackupLog.BackupLogId FROM tblBackupLog WHERE ((tblBackupLog.FileZipIntervalType = @FileZipIntervalType)) ORDER BY tblBackupLog.BackupLogId DESC))) "
 
                                     cmSQL1.CommandText = sSQL
                                     cmSQL1.Parameters.Add("@FileZipIntervalType", SqlDbType.VarChar, 4).Value = drSQL.GetString(0)

@@ -27,6 +27,8 @@ Friend Module Servers
         End Using
         modINI.IniSettingWrite("v5", "SQLServerMachine", Environment.MachineName)
         modINI.IniSettingWrite("tb5", "BackupPath", Path.Combine(DataDir, "DocRoot", "Backups") & "/")
+        ' Tests run before this one may have found no server; the pools would repeat that error.
+        SqlConnection.ClearAllPools()
         bStarted = True
     End Sub
 

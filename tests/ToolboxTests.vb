@@ -6,6 +6,10 @@ Imports SyneTec
 Public Class ToolboxTests
     Implements IDisposable
 
+    Public Sub New()
+        Servers.EnsureStarted()
+    End Sub
+
     ' The toolbox as the program opens it (its default instance, which the modules use too),
     ' once its start-up checks have run and the start countdown is on.
     Friend Shared Function OpenToolbox() As frmToolbox

@@ -3,6 +3,8 @@
 -- The database's own procedures and functions that the program calls (fenrobexApptArchive,
 -- YERolloverAuto, fenrobexGetDBFileName, fenrobexGetDBSizeMB, fenrobexGetDBLogSizeMB,
 -- fenrobexStripSpecChars) are built into the stand-in and work on these tables.
+-- $(ClinicRoot) is a scripting variable (sqlcmd -v): the clinic's folder on this machine, which
+-- the stand-in puts in (its --var ClinicRoot=DIR, by default <data>/clinic).
 SET NOCOUNT ON;
 GO
 
@@ -225,17 +227,18 @@ INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedIn
 
 -- System settings and paths.
 INSERT INTO tblSystem (ForceFullBackupYN, CurrentYear, AuditUserId, AuditDT) VALUES (0, YEAR(GETDATE()), 1, GETDATE());
-INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathRoot', 'C:\csv5data\', 'D', 'Server root directory');
-INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathSQLBackup', 'C:\csv5data\Backups\', 'D', 'SQL Server database backups');
-INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathDocs', 'C:\csv5data\Docs\', 'D', 'Patient documents');
-INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathImages', 'C:\csv5data\Images\', 'D', 'Patient images');
+INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathRoot', '$(ClinicRoot)\', 'D', 'Server root directory');
+INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathSQLBackup', '$(ClinicRoot)\Backups\', 'D', 'SQL Server database backups');
+INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathDocs', '$(ClinicRoot)\Docs\', 'D', 'Patient documents');
+INSERT INTO tblSystemPath (PathKeyCode, SystemPath, DialogType, Description) VALUES ('PathImages', '$(ClinicRoot)\Images\', 'D', 'Patient images');
 
--- Backup interval types (interval days follow the BackupInterval enum).
-INSERT INTO tblTypeBackupInterval VALUES ('Day', 'Daily', 1, 0, 'day', 7, 1);
-INSERT INTO tblTypeBackupInterval VALUES ('Week', 'Weekly', 2, 1, 'wk', 4, 7);
-INSERT INTO tblTypeBackupInterval VALUES ('Mo', 'Monthly', 3, 1, 'mo', 3, 28);
-INSERT INTO tblTypeBackupInterval VALUES ('BiMo', 'Bi-Monthly', 4, 1, 'bmo', 3, 56);
-INSERT INTO tblTypeBackupInterval VALUES ('Qtr', 'Quarterly', 5, 1, 'qtr', 4, 84);
+-- Backup interval types (interval days follow the BackupInterval enum). A file backup of any
+-- interval is encrypted to .cf5, the extension the restore (*.c?5) and the upload (.cf5) take.
+INSERT INTO tblTypeBackupInterval VALUES ('Day', 'Daily', 1, 0, 'cf5', 7, 1);
+INSERT INTO tblTypeBackupInterval VALUES ('Week', 'Weekly', 2, 1, 'cf5', 4, 7);
+INSERT INTO tblTypeBackupInterval VALUES ('Mo', 'Monthly', 3, 1, 'cf5', 3, 28);
+INSERT INTO tblTypeBackupInterval VALUES ('BiMo', 'Bi-Monthly', 4, 1, 'cf5', 3, 56);
+INSERT INTO tblTypeBackupInterval VALUES ('Qtr', 'Quarterly', 5, 1, 'cf5', 4, 84);
 
 -- The default backup configuration.
 INSERT INTO tblBackupConfig (ManualYN, AutomaticYN, UserName, UserPwd, BackupTime, DataRetentionNum, DataLocalYN, CopyToDataPath1YN, CopyToDataPath2YN,

@@ -31,7 +31,7 @@ Partial Public Class Engine
     Private ReadOnly _state As New Dictionary(Of String, DbState)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly _masterConn As SqliteConnection
 
-    Public Sub New(dataDir As String, schemaPath As String, rootDir As String)
+    Public Sub New(dataDir As String, schemaPath As String, rootDir As String, Optional vars As Dictionary(Of String, String) = Nothing)
         Me.DataDir = Path.GetFullPath(dataDir)
         Me.RootDir = rootDir
         Directory.CreateDirectory(Me.DataDir)
@@ -64,7 +64,7 @@ Partial Public Class Engine
             Dim s As New SessionState()
             OpenSession(s, "cs5")
             Try
-                ExecuteBatch(s, File.ReadAllText(schemaPath), New Dictionary(Of String, Object)(), Nothing)
+                ExecuteBatch(s, SchemaScript(schemaPath, vars), New Dictionary(Of String, Object)(), Nothing)
             Catch
                 CloseSession(s)
                 File.Delete(DbPath("cs5"))
@@ -76,6 +76,30 @@ Partial Public Class Engine
             RegisterDb(Path.GetFileNameWithoutExtension(f), "SIMPLE")
         Next
     End Sub
+
+    ''' <summary>
+    ''' The schema script with its sqlcmd scripting variables $(NAME) replaced, as sqlcmd -v does
+    ''' (--var NAME=VALUE). ClinicRoot, the clinic's folder the seeded system paths lie in, defaults
+    ''' to &lt;data&gt;/clinic; when missing it is made with the seeded backup folders and a few files.
+    ''' </summary>
+    Private Function SchemaScript(schemaPath As String, vars As Dictionary(Of String, String)) As String
+        Dim v As New Dictionary(Of String, String)(If(vars, New Dictionary(Of String, String)), StringComparer.OrdinalIgnoreCase)
+        If Not v.ContainsKey("ClinicRoot") Then v("ClinicRoot") = Path.Combine(DataDir, "clinic")
+        Dim clinic = Path.GetFullPath(v("ClinicRoot"))
+        v("ClinicRoot") = clinic
+        If Not Directory.Exists(clinic) Then
+            Directory.CreateDirectory(Path.Combine(clinic, "Backups"))
+            For Each f In {"Docs/Referral Lindqvist.txt", "Docs/Consent Haddad.txt", "Images/P4/Posture front.txt", "Images/P5/Intake.txt"}
+                Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(clinic, f)))
+                File.WriteAllText(Path.Combine(clinic, f), Path.GetFileNameWithoutExtension(f) & vbLf)
+            Next
+        End If
+        Return Text.RegularExpressions.Regex.Replace(File.ReadAllText(schemaPath), "\$\((\w+)\)",
+            Function(m)
+                If Not v.ContainsKey(m.Groups(1).Value) Then Throw New TsqlException(50000, 16, "'" & m.Groups(1).Value & "' scripting variable not defined.")
+                Return v(m.Groups(1).Value)
+            End Function)
+    End Function
 
 #Region "Databases and sessions"
     Public Function DbPath(name As String) As String
