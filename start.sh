@@ -10,6 +10,8 @@ bash "$top/stubs/servers.sh" "$top/run"
 # folder of run/.
 sed -i -e "s|^SQLServerMachine=.*|SQLServerMachine=$(hostname)\r|" \
   -e "s|^BackupPath=.*|BackupPath=$top/run/DocRoot/Backups/\r|" "$out/cs5.ini"
+# The clinic program's data folder, whose logs the toolbox archives (C:\ProgramData\JalneDex 5).
+mkdir -p "$out/C:/ProgramData/JalneDex 5"
 export MONO_IOMAP=all WINDIR="$out" LD_LIBRARY_PATH="$out${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 cd "$out"
 exec xvfb-run -a -s "-screen 0 1280x1024x24" mono SyneTec.exe "$@"

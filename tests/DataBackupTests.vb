@@ -40,7 +40,7 @@ Public Class DataBackupTests
     End Sub
 
     ' -auto: the program starts the backup by itself, tells the logged-on users' contact first,
-    ' and closes when the backup ends.
+    ' archives the logs after the backup and closes when it ends.
     <Fact>
     Public Sub AutoBacksUpAndCloses()
         Dim lLastLog = CInt(Servers.Sql("SELECT MAX(BackupLogId) FROM tblBackupLog"))
@@ -60,6 +60,7 @@ Public Class DataBackupTests
         Assert.Contains("Sending Email Users still logged in at backup time", sLog)
         Assert.DoesNotContain("An error occurred in modEmail.EmailSend", sLog)
         Assert.True(sLog.IndexOf("Opened to automatically backup.") < sLog.IndexOf("Backup Completed."))
+        Assert.Contains("Archiving Log Files Completed Successfully!", sLog)
         Assert.Contains("Exiting via close timer.", sLog)
         Assert.True(CBool(Servers.Sql("SELECT CompletedYN FROM tblBackupLog WHERE BackupLogId > @p0", lLastLog)))
     End Sub
@@ -114,17 +115,19 @@ Public Class DataBackupTests
     <Fact>
     Public Sub SecondPassFollowsTheLogToDataRatio()
         Dim secondPassNeeded = Function() CBool(GetType(frmToolbox).GetMethod("SecondPassNeeded", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New frmToolbox(), Nothing))
-        Servers.Sql("INSERT INTO tblBackupLog (BackupDT, CompletedYN, MachineName) VALUES (GETDATE(), 0, @p0)", New String("x"c, 6000000))
+        Dim sNotes = "SecondPassFollowsTheLogToDataRatio " & New String("x"c, 200)
+        Servers.Sql("INSERT INTO tblAppt (CustId, ApptDT, Notes) VALUES (4, DATEADD(day, 30, GETDATE()), @p0)", sNotes)
         Try
+            For i = 1 To 15
+                Servers.Sql("INSERT INTO tblAppt (CustId, ApptDT, Notes) SELECT CustId, ApptDT, Notes FROM tblAppt WHERE Notes = @p0", sNotes)
+            Next
             Servers.Sql("BACKUP LOG @p0 TO DISK = @p1 WITH STATS = 10", "cs5", Path.Combine(sDataFolder, "cs5.log"))
             Servers.Sql("DBCC SHRINKFILE (2, 1, TRUNCATEONLY)")
             Assert.False(secondPassNeeded())
-            For i = 1 To 200
-                Servers.Sql("UPDATE tblSystem SET ForceFullBackupYN = ForceFullBackupYN")
-            Next
+            Servers.Sql("UPDATE tblAppt SET Duration = 45 WHERE Notes = @p0", sNotes)
             Assert.True(secondPassNeeded())
         Finally
-            Servers.Sql("DELETE FROM tblBackupLog WHERE CompletedYN = 0 AND LEN(MachineName) = 6000000")
+            Servers.Sql("DELETE FROM tblAppt WHERE Notes = @p0", sNotes)
         End Try
     End Sub
 

@@ -27,6 +27,8 @@ Friend Module Servers
         End Using
         modINI.IniSettingWrite("v5", "SQLServerMachine", Environment.MachineName)
         modINI.IniSettingWrite("tb5", "BackupPath", Path.Combine(DataDir, "DocRoot", "Backups") & "/")
+        ' The clinic program's data folder, whose logs the toolbox archives (C:\ProgramData\JalneDex 5).
+        Directory.CreateDirectory(Path.Combine(My.Application.Info.DirectoryPath, "C:", "ProgramData", "JalneDex 5"))
         ' Tests run before this one may have found no server; the pools would repeat that error.
         SqlConnection.ClearAllPools()
         bStarted = True
