@@ -87,6 +87,24 @@ Public Class DataBackupTests
         End Try
     End Sub
 
+    ' Cancel pressed while an online backup runs its checks: the run stops before the upload, the
+    ' form goes back to idle and the run is not recorded as complete.
+    <Fact>
+    Public Sub CancelStopsTheRunningBackup()
+        Dim frm = ToolboxTests.OpenToolbox()
+        ToolboxTests.PressStartStop(frm)
+        BackupConfig.Instance("").DataOnlineYN = True
+        AddHandler frm.lblStatus.TextChanged, Sub()
+                                                  If frm.lblStatus.Text = "Running the database integrity checks..." Then frm.BeginInvoke(New Action(Sub() ToolboxTests.PressStartStop(frm)))
+                                              End Sub
+        ToolboxTests.PressStartStop(frm)
+        Servers.WaitFor(Function() frm.lblStatus.Text = "Backup cancelled.", 180)
+        Assert.Equal("&Start", frm.cmdCancel.Text)
+        Assert.False(frm.TimerClose.Enabled)
+        Assert.False(CBool(Servers.Sql("SELECT ISNULL(CompletedYN, 0) FROM tblBackupLog WHERE BackupLogId = @p0", gBackupLogId)))
+        Assert.Equal(DBNull.Value, Servers.Sql("SELECT DataUploadDuration FROM tblBackupLog WHERE BackupLogId = @p0", gBackupLogId))
+    End Sub
+
     ' Retention: DataBackupRemove keeps the newest DataRetentionNum backups and deletes the older files.
     <Fact>
     Public Sub RemoveKeepsTheNewestBackups()
