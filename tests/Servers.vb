@@ -56,3 +56,20 @@ Friend Module Servers
     End Sub
 End Module
 
+
+' Answers OK in the dialogs the program opens (a folder picker keeps the folder it opened on), as
+' a user would; the answer is posted, so that the dialog's own loop takes it.
+Friend Class DialogAnswerer
+    Implements IDisposable
+    Private WithEvents oTimer As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+
+    Private Sub oTimer_Tick(sender As Object, e As EventArgs) Handles oTimer.Tick
+        For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal).ToList()
+            f.BeginInvoke(New Action(Sub() f.DialogResult = Windows.Forms.DialogResult.OK))
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        oTimer.Dispose()
+    End Sub
+End Class

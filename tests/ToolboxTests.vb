@@ -79,7 +79,7 @@ Public Class ToolboxTests
         End Try
     End Sub
 
-    ' Settings: a typed folder on another machine, a cleared folder, the intervals and the backup
+    ' Settings: a typed folder on another machine, a picked folder, a cleared folder, the intervals and the backup
     ' time are saved to tblBackupConfig on close and shown again at the next start; a typed
     ' folder that does not exist or lies on this machine, and a local file interval longer than
     ' the online one, are refused.
@@ -87,24 +87,35 @@ Public Class ToolboxTests
     Public Sub SettingsAreSavedAndShownAfterARestart()
         Dim sShare = "/synetec-nas/backups"
         Directory.CreateDirectory(sShare)
-        Dim saved = {"DataPath1", "DataPath2", "FileLocalIntervalType", "FileOnlineIntervalType", "BackupTime"}.Select(Function(c) Servers.Sql("SELECT " & c & " FROM tblBackupConfig")).ToArray()
+        Directory.CreateDirectory("/synetec-nas/old")
+        Dim sPicked = "\\synetec-nas\old"
+        Dim saved = {"DataPath1", "DataPath2", "FileLocalIntervalType", "FileOnlineIntervalType", "BackupTime", "FilePath1", "CopyToFilePath1YN", "CopyToDataPath2YN"}.Select(Function(c) Servers.Sql("SELECT " & c & " FROM tblBackupConfig")).ToArray()
         Try
-            Servers.Sql("UPDATE tblBackupConfig SET DataPath2 = @p0", "\\synetec-nas\old\")
+            Servers.Sql("UPDATE tblBackupConfig SET FilePath1 = @p0, CopyToFilePath1YN = 1", "\\synetec-nas\old\")
             Dim frm = OpenToolbox()
             PressStartStop(frm)
             frm.txtDataFolder1.Text = "\\synetec-nas\backups"
             frm.ValidateChildren()
-            frm.cmdDataFolder2Clear.PerformClick()
+            frm.cmdFileFolder1Clear.PerformClick()
+            ' Picked: the folder picker opens on the user's last folder, and OK takes it.
+            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = @p0 WHERE UserId = 1", sPicked)
+            Using New DialogAnswerer()
+                frm.cmdDataFolder2.PerformClick()
+            End Using
             frm.cmbOnlineFileBackupInterval.SelectedValue = "Qtr"
             frm.cmbLocalFileBackupInterval.SelectedValue = "Mo"
             frm.BackupTime.Value = Today.AddHours(23).AddMinutes(15)
             CloseToolbox(frm)
             Assert.Equal("\\synetec-nas\backups\", Servers.Sql("SELECT DataPath1 FROM tblBackupConfig"))
-            Assert.Equal("", Servers.Sql("SELECT DataPath2 FROM tblBackupConfig"))
+            Assert.Equal(sPicked & "\", Servers.Sql("SELECT DataPath2 FROM tblBackupConfig"))
+            Assert.Equal("", Servers.Sql("SELECT FilePath1 FROM tblBackupConfig"))
 
             frm = OpenToolbox()
             Assert.Equal("\\synetec-nas\backups\", frm.txtDataFolder1.Text)
-            Assert.Equal("", frm.txtDataFolder2.Text)
+            Assert.Equal(sPicked & "\", frm.txtDataFolder2.Text)
+            Assert.True(frm.chkDataFolder2.Checked)
+            Assert.Equal("", frm.txtFileFolder1.Text)
+            Assert.False(frm.chkFileFolder1.Checked)
             Assert.Equal("Mo", frm.cmbLocalFileBackupInterval.SelectedValue)
             Assert.Equal("Qtr", frm.cmbOnlineFileBackupInterval.SelectedValue)
             Assert.Equal(New TimeSpan(23, 15, 0), frm.BackupTime.Value.TimeOfDay)
@@ -125,7 +136,8 @@ Public Class ToolboxTests
             CloseToolbox(frm)
             Assert.Equal("\\synetec-nas\backups\", Servers.Sql("SELECT DataPath1 FROM tblBackupConfig"))
         Finally
-            Servers.Sql("UPDATE tblBackupConfig SET DataPath1 = @p0, DataPath2 = @p1, FileLocalIntervalType = @p2, FileOnlineIntervalType = @p3, BackupTime = @p4", saved)
+            Servers.Sql("UPDATE tblBackupConfig SET DataPath1 = @p0, DataPath2 = @p1, FileLocalIntervalType = @p2, FileOnlineIntervalType = @p3, BackupTime = @p4, FilePath1 = @p5, CopyToFilePath1YN = @p6, CopyToDataPath2YN = @p7", saved)
+            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = NULL WHERE UserId = 1")
             Directory.Delete("/synetec-nas", True)
         End Try
     End Sub

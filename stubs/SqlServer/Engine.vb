@@ -567,7 +567,7 @@ Partial Public Class Engine
                             Dim row(n - 1) As Object
                             For c = 0 To n - 1
                                 Try
-                                    row(c) = r.GetValue(c)
+                                    row(c) = If(rs.Columns(c).SqlType = "bit", BitAsStored(r, c), r.GetValue(c))
                                 Catch ex As FormatException
                                     row(c) = DBNull.Value
                                 End Try
@@ -599,7 +599,11 @@ Partial Public Class Engine
                     ElseIf Not TypeOf v Is DateTime Then
                         row(c) = DBNull.Value
                     End If
-                Case "int", "bigint", "smallint", "tinyint", "bit", "float", "decimal", "money"
+                Case "bit"
+                    ' SQL Server takes the strings 'TRUE' and 'FALSE' for a bit as 1 and 0.
+                    Dim b As Boolean, d As Double
+                    If TypeOf v Is String Then row(c) = If(Boolean.TryParse(CStr(v), b), CObj(b), If(Double.TryParse(CStr(v), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d), CObj(d <> 0), DBNull.Value))
+                Case "int", "bigint", "smallint", "tinyint", "float", "decimal", "money"
                     If TypeOf v Is String Then
                         Dim d As Double
                         row(c) = If(Double.TryParse(CStr(v), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d), CObj(d), DBNull.Value)
@@ -609,6 +613,16 @@ Partial Public Class Engine
             End Select
         Next
     End Sub
+
+    ' A bit as stored: 'True' text as well as 1 (the reader would take the text 'True' as 0).
+    Private Shared Function BitAsStored(r As Mono.Data.Sqlite.SqliteDataReader, c As Integer) As Object
+        If r.IsDBNull(c) Then Return DBNull.Value
+        Try
+            Return r.GetString(c)
+        Catch ex As InvalidCastException
+            Return r.GetValue(c)
+        End Try
+    End Function
 
     Private Shared Sub InferType(rs As ResultSet, c As Integer)
         Dim col = rs.Columns(c)
