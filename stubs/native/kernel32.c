@@ -71,7 +71,7 @@ static const char *key_value(const char *line, const char *key)
 int GetPrivateProfileStringA(const char *app, const char *key, const char *def, char *ret, int size, const char *file)
 {
     char path[4096], *lines[MAXLINES];
-    const char *val = def ? def : "";
+    const char *val = def ? def : "", *v;
     char found[4096];
     int n, i, in = 0, len;
     if (!ret || size <= 0) return 0;
@@ -79,11 +79,10 @@ int GetPrivateProfileStringA(const char *app, const char *key, const char *def, 
     n = read_lines(path, lines);
     for (i = 0; i < n; i++) {
         if (is_section(lines[i], NULL)) in = is_section(lines[i], app);
-        else if (in && key && key_value(lines[i], key)) {
-            snprintf(found, sizeof found, "%s", key_value(lines[i], key));
+        else if (in && key && (v = key_value(lines[i], key)) != NULL) {
+            snprintf(found, sizeof found, "%s", v);
             val = trim(found);
-            in = 0; /* the first match wins */
-            key = NULL;
+            break; /* the first match wins */
         }
     }
     for (i = 0; i < n; i++) free(lines[i]);
