@@ -12,6 +12,9 @@ sed -i -e "s|^SQLServerMachine=.*|SQLServerMachine=$(hostname)\r|" \
   -e "s|^BackupPath=.*|BackupPath=$top/run/DocRoot/Backups/\r|" "$out/cs5.ini"
 # The clinic program's data folder, whose logs the toolbox archives (C:\ProgramData\JalneDex 5).
 mkdir -p "$out/C:/ProgramData/JalneDex 5"
-export MONO_IOMAP=all WINDIR="$out" LD_LIBRARY_PATH="$out${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
+# The program's folder stands for the Windows folder (cs5.ini, the Task Scheduler's tasks in
+# system32/Tasks); cmd.exe, schtasks and the Task Scheduler console stand-ins are on the PATH.
+export MONO_IOMAP=all WINDIR="$out" windir="$out" LD_LIBRARY_PATH="$out${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
+export PATH="$top/stubs/windows/system32:$PATH"
 cd "$out"
 exec xvfb-run -a -s "-screen 0 1280x1024x24" mono SyneTec.exe "$@"

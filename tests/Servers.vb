@@ -29,6 +29,10 @@ Friend Module Servers
         modINI.IniSettingWrite("tb5", "BackupPath", Path.Combine(DataDir, "DocRoot", "Backups") & "/")
         ' The clinic program's data folder, whose logs the toolbox archives (C:\ProgramData\JalneDex 5).
         Directory.CreateDirectory(Path.Combine(My.Application.Info.DirectoryPath, "C:", "ProgramData", "JalneDex 5"))
+        ' As start.sh: the program's folder stands for the Windows folder, and cmd.exe, schtasks and
+        ' the Task Scheduler console stand-ins are on the PATH.
+        Environment.SetEnvironmentVariable("windir", My.Application.Info.DirectoryPath)
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(Top, "stubs", "windows", "system32") & ":" & Environment.GetEnvironmentVariable("PATH"))
         ' Tests run before this one may have found no server; the pools would repeat that error.
         SqlConnection.ClearAllPools()
         bStarted = True

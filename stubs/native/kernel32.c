@@ -1,6 +1,7 @@
 /* Stand-in for the Windows INI calls of kernel32 that SyneTec declares (GetPrivateProfileString
  * and WritePrivateProfileString, A and W). Mono hands every string over as UTF-8 char*, so both
- * forms take char*. "\" in a path becomes "/", and a bare file name is looked up in $WINDIR. */
+ * forms take char*. "\" in a path becomes "/", and a bare file name is looked up in $WINDIR.
+ * Also CloseHandle, for the handle of the LogonUser stand-in. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -132,4 +133,10 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *val
 int WritePrivateProfileStringW(const char *app, const char *key, const char *value, const char *file)
 {
     return WritePrivateProfileStringA(app, key, value, file);
+}
+
+/* The handle LogonUser gives (advapi32.c) holds nothing, so closing it always succeeds. */
+int CloseHandle(void *handle)
+{
+    return 1;
 }
