@@ -1,7 +1,8 @@
 Imports System.Data.SqlClient
 
-' The stand-in servers for the tests that need them (stubs/servers.sh: SQL Server, FTP, SMTP),
-' started once per run, with cs5.ini beside the program pointed at this machine.
+' The stand-in servers for the tests that need them (stubs/servers.sh: SQL Server, FTP, SMTP and
+' the support web service), started once per run, with cs5.ini beside the program pointed at this
+' machine.
 Friend Module Servers
     Private bStarted As Boolean
 
@@ -33,6 +34,9 @@ Friend Module Servers
         ' the Task Scheduler console stand-ins are on the PATH.
         Environment.SetEnvironmentVariable("windir", My.Application.Info.DirectoryPath)
         Environment.SetEnvironmentVariable("PATH", Path.Combine(Top, "stubs", "windows", "system32") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        ' The support web service's host is reached through the HTTP proxy, its stand-in (read at the
+        ' first request).
+        Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:42398")
         ' Tests run before this one may have found no server; the pools would repeat that error.
         SqlConnection.ClearAllPools()
         bStarted = True
