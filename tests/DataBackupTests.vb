@@ -148,21 +148,4 @@ Public Class DataBackupTests
             Servers.Sql("DELETE FROM tblAppt WHERE Notes = @p0", sNotes)
         End Try
     End Sub
-
-    ' An online backup is split into parts of cs5.ini's FTPUploadSize megabytes.
-    <Fact>
-    Public Sub OnlineZipIsSplitByTheConfiguredSize()
-        Const Stamp = "20261215.091500"
-        modINI.IniSettingWrite("tb5", "FTPUploadSize", "1")
-        Try
-            Dim sBak = Path.Combine(sDataFolder, "cs5." & Stamp & ".bak")
-            TestData.WriteRandom(sBak, 2800000)
-            Dim sZip = ZipDataFile(sBak, True, True, New Xceed.Zip.ZipEvents, Stamp)
-            Dim parts = Directory.GetFiles(sDataFolder, "*." & Stamp & ".z*").OrderBy(Function(f) f).ToArray()
-            Assert.Equal({".z01", ".z02", ".z03"}, parts.Select(Function(f) Path.GetExtension(f)).ToArray())
-            Assert.All(parts, Sub(f) Assert.True(New FileInfo(f).Length <= 1048576))
-        Finally
-            modINI.IniSettingDelete("tb5", "FTPUploadSize")
-        End Try
-    End Sub
 End Class

@@ -82,16 +82,24 @@ Public Class ZipRestoreTests
         Assert.False(File.Exists(sOut & "\Images\thumbs.db"))
     End Sub
 
-    ' A split data backup (the online one, 5 MB parts) is a numbered set .z01, .z02 once
-    ' ZipDataFile has renamed its .zip, and UnzipDataFile reads the set back.
+    ' A split data backup (the online one) is a numbered set .z01, .z02, ... of parts of cs5.ini's
+    ' FTPUploadSize megabytes once ZipDataFile has renamed its .zip, and UnzipDataFile reads the
+    ' set back.
     <Fact>
     Public Sub SplitDataBackupIsANumberedSetThatUnzips()
         Dim sDir = TestData.NewFolder()
         Dim sBak = sDir & "\cs5." & Stamp & ".bak"
-        Dim bak = TestData.WriteRandom(sBak, 9000000)
-        Dim sZip = modDataBackup.ZipDataFile(sBak, True, True, New Xceed.Zip.ZipEvents, Stamp)
+        Dim bak = TestData.WriteRandom(sBak, 2800000)
+        modINI.IniSettingWrite("tb5", "FTPUploadSize", "1")
+        Dim sZip As String
+        Try
+            sZip = modDataBackup.ZipDataFile(sBak, True, True, New Xceed.Zip.ZipEvents, Stamp)
+        Finally
+            modINI.IniSettingDelete("tb5", "FTPUploadSize")
+        End Try
         Dim sSet = Path.GetFileNameWithoutExtension(sZip)
-        Assert.Equal({sSet & ".z01", sSet & ".z02"}, Directory.GetFiles(sDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.Equal({sSet & ".z01", sSet & ".z02", sSet & ".z03"}, Directory.GetFiles(sDir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.All(Directory.GetFiles(sDir), Sub(f) Assert.True(New FileInfo(f).Length <= 1048576))
 
         Using frm = TestData.DecryptFormBehindPassword()
             Assert.Equal(bak, File.ReadAllBytes(frm.UnzipDataFile(sZip, sDir & "\", frm._ZipEvents)))
