@@ -78,7 +78,7 @@ Partial Public Class frmToolbox
 
         Try
 
-            sData1 = txtDataFolder1.Text
+            sData1 = dbBackupConfig.DataPath1
             If dbBackupConfig.CopyToDataPath1YN Then
                 ' An enabled folder that does not exist is skipped without a log entry.
                 If (Directory.Exists(sData1)) Then
@@ -86,7 +86,7 @@ Partial Public Class frmToolbox
                 End If
             End If
 
-            sData2 = txtDataFolder2.Text
+            sData2 = dbBackupConfig.DataPath2
             If dbBackupConfig.CopyToDataPath2YN Then
                 If (Directory.Exists(sData2)) Then
                     bCopyToDataPath2Exists = True
@@ -103,9 +103,8 @@ Partial Public Class frmToolbox
                         For Each inFileName In Directory.EnumerateFiles(Path.GetDirectoryName(sBackupPathFileName), "*" & sTimeStamp & "*")
                             If (InStr(inFileName, sTimeStamp) > 0) And (Path.GetExtension(inFileName) = ".cs5") Then
                                 If bCopyToDataPath1Exists Then
-                                    ' The destination is built by plain concatenation, so the
-                                    ' folder text must end with a path separator. Folder text
-                                    ' "Backups" plus "a.cs5" gives "Backupsa.cs5". An existing
+                                    ' The destination is built by plain concatenation; the
+                                    ' stored folder always ends with "\". An existing
                                     ' file of that name is skipped rather than replaced, so a
                                     ' rerun with the same stamp keeps the first copy.
                                     If Not File.Exists(sData1 & Path.GetFileName(inFileName)) Then

@@ -24,6 +24,9 @@ Public Class DataBackupTests
     Public Sub StartBacksUpToTheDataFolder()
         Dim frm = ToolboxTests.OpenToolbox()
         ToolboxTests.PressStartStop(frm)
+        ' Typed in UNC form with no trailing "\": the copy still lands inside the folder.
+        frm.txtDataFolder1.Text = "\\" & sDataFolder.TrimStart("/"c).Replace("/", "\")
+        Assert.True(frm.ValidateChildren())
         ToolboxTests.PressStartStop(frm)
         Servers.WaitFor(Function() frm.TimerClose.Enabled, 180)
         Assert.Equal("Backup Completed Successfully!", frm.lblStatus.Text)

@@ -137,7 +137,7 @@ Public Class ToolboxTests
             Assert.Equal("\\synetec-nas\backups\", Servers.Sql("SELECT DataPath1 FROM tblBackupConfig"))
         Finally
             Servers.Sql("UPDATE tblBackupConfig SET DataPath1 = @p0, DataPath2 = @p1, FileLocalIntervalType = @p2, FileOnlineIntervalType = @p3, BackupTime = @p4, FilePath1 = @p5, CopyToFilePath1YN = @p6, CopyToDataPath2YN = @p7", saved)
-            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = NULL WHERE UserId = 1")
+            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = '' WHERE UserId = 1")
             Directory.Delete("/synetec-nas", True)
         End Try
     End Sub
