@@ -27,9 +27,15 @@ Public Class NativeMethods
     End Function
 #End Region
 #Region "Kernel32.dll"
-    Private Declare Unicode Function _FormatMessageW Lib "kernel32" Alias "FormatMessageW" (ByVal dwFlags As Integer, ByRef lpSource As IntPtr, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, <MarshalAs(UnmanagedType.BStr)> ByRef lpBuffer As String, ByVal nSize As Integer, ByRef Arguments As IntPtr) As Integer
+    Private Declare Unicode Function _FormatMessageW Lib "kernel32" Alias "FormatMessageW" (ByVal dwFlags As Integer, ByRef lpSource As IntPtr, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As System.Text.StringBuilder, ByVal nSize As Integer, ByRef Arguments As IntPtr) As Integer
+    ''' <summary>
+    ''' lpBuffer receives the text, at most nSize characters; the caller's flags must not hold
+    ''' FORMAT_MESSAGE_ALLOCATE_BUFFER.
+    ''' </summary>
     Public Shared Function FormatMessage(ByVal dwFlags As Integer, ByRef lpSource As IntPtr, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByRef lpBuffer As String, ByVal nSize As Integer, ByRef Arguments As IntPtr) As Integer
-        Return _FormatMessageW(dwFlags, lpSource, dwMessageId, dwLanguageId, lpBuffer, nSize, Arguments)
+        Dim sbBuffer As New System.Text.StringBuilder(nSize)
+        FormatMessage = _FormatMessageW(dwFlags, lpSource, dwMessageId, dwLanguageId, sbBuffer, nSize, Arguments)
+        lpBuffer = sbBuffer.ToString()
     End Function
     Private Declare Unicode Function _GetPrivateProfileStringW Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>

@@ -44,10 +44,10 @@ Friend Module SchdTask
             trigger.Id = "SyneTec"
             trigger.DaysInterval = 1
             trigger.ExecutionTimeLimit = "PT1H"
-            ' Only the time of day from startTime is kept; the date and the -07:00 offset are
-            ' fixed. For example, 11:30 PM gives "2013-01-01T23:30:00-07:00", and with
-            ' DaysInterval 1 the task fires every day after that start.
-            trigger.StartBoundary = "2013-01-01T" + Format(startTime, "HH:mm:ss") + "-07:00"
+            ' Only the time of day from startTime is kept; the date is fixed and, with no offset,
+            ' the time is the machine's local time. For example, 11:30 PM gives
+            ' "2013-01-01T23:30:00", and with DaysInterval 1 the task fires every day after that start.
+            trigger.StartBoundary = "2013-01-01T" + Format(startTime, "HH:mm:ss")
             trigger.Enabled = True
 
             action = task.Actions.Create(TaskScheduler._TASK_ACTION_TYPE.TASK_ACTION_EXEC)
@@ -162,6 +162,7 @@ Friend Module SchdTask
             Dim loggedOn As Integer = LogonUser(sUserName, sDomain2, sUserPwd, LogonType.LOGON32_LOGON_INTERACTIVE, LogonProvider.LOGON32_PROVIDER_DEFAULT, userHandle)
 
             If (loggedOn <> 0) Then
+                CloseHandle(userHandle)
                 ValidateWinCredentials = True
             Else
 
@@ -182,7 +183,7 @@ Friend Module SchdTask
 
         Dim nMaxLen As Integer = 255
         Dim messageDescription As String = ""
-        Dim messageFlags As Integer = FORMAT_MESSAGE_ALLOCATE_BUFFER Or FORMAT_MESSAGE_FROM_SYSTEM Or FORMAT_MESSAGE_IGNORE_INSERTS
+        Dim messageFlags As Integer = FORMAT_MESSAGE_FROM_SYSTEM Or FORMAT_MESSAGE_IGNORE_INSERTS
 
         Dim retNumCharsWithoutTerminatingNullChar As Integer
         Dim lpBuffer As IntPtr = IntPtr.Zero
@@ -342,7 +343,7 @@ Friend Module SchdTask
             trigger.Id = "SyneTec"
             trigger.DaysInterval = 1
             trigger.ExecutionTimeLimit = "PT1H"
-            trigger.StartBoundary = "2013-01-01T" + Format(startTime, "HH:mm:ss") + "-07:00"
+            trigger.StartBoundary = "2013-01-01T" + Format(startTime, "HH:mm:ss")
             trigger.Enabled = True
 
             action = task.Actions.Create(TaskScheduler._TASK_ACTION_TYPE.TASK_ACTION_EXEC)

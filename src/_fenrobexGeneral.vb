@@ -3,8 +3,7 @@ Imports System.Windows.Forms
 Module _fenrobexGeneral
 
 	''' <summary>
-	''' Returns Cancel without showing anything when bInteractive is off. The text passes through
-	''' fenrobexSQLPrep, so apostrophes and quotes appear doubled.
+	''' Returns Cancel without showing anything when bInteractive is off.
 	''' </summary>
 	Public Function fenrobexMsgBox(sMsg As String, Optional lImgCmd As Long = CLng(MsgBoxStyle.OkOnly), Optional sTitle As String = "") As Long
 		Dim lRetVal As Long = CLng(MsgBoxResult.Cancel)
@@ -14,7 +13,7 @@ Module _fenrobexGeneral
 		End If
 
 		If bInteractive Then 'Any message boxes that don"t use this variable are critical.
-			lRetVal = MsgBox(fenrobexSQLPrep(sMsg), CType(lImgCmd, MsgBoxStyle), sTitle)
+			lRetVal = MsgBox(sMsg, CType(lImgCmd, MsgBoxStyle), sTitle)
 		End If
 		Return lRetVal
 	End Function

@@ -44,7 +44,7 @@ Public Class clsFTP
                 Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
                 Dim bytes As Byte() = encoding.GetBytes(ftpCertRawData)
 
-                res.ftpCertificate = New Certificate(ftpCertRawData, ftpCertPwd)
+                res.ftpCertificate = New Certificate(bytes, ftpCertPwd)
             Else
                 res.ftpCertificate = Nothing
 

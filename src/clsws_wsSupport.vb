@@ -89,7 +89,7 @@ Public Class clsws_wsSupport
     '****
     Public Shared Function wsm_RegLog(ByVal str_RegId As String, ByVal str_MachineName As String, ByVal str_ProcessType As String, ByVal str_VersionNum As String, ByVal str_MachineUserName As String, ByVal str_CSUserName As String) As Long
         
-        Dim strFullURL As String = strURL & "api/Project/RegLog?RegId=" & str_RegId & "&MachineName=" & str_MachineName & "&ProcessType=" & str_ProcessType & "&VersionNum=" & str_VersionNum & "&MachineUserName=" & str_MachineUserName & "&CSUserName=" & str_CSUserName & ""
+        Dim strFullURL As String = strURL & "api/Project/RegLog?RegId=" & str_RegId & "&MachineName=" & Uri.EscapeDataString(str_MachineName) & "&ProcessType=" & str_ProcessType & "&VersionNum=" & str_VersionNum & "&MachineUserName=" & Uri.EscapeDataString(str_MachineUserName) & "&CSUserName=" & Uri.EscapeDataString(str_CSUserName) & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.sEnd()
@@ -107,7 +107,7 @@ Public Class clsws_wsSupport
     '****
     Public Shared Function wsm_RegLogByUser(ByVal str_RegEmailAddr As String, ByVal str_RegLoginPWD As String, ByVal str_MachineName As String, ByVal str_ProcessType As String, ByVal str_VersionNum As String, ByVal str_MachineUserName As String, ByVal str_CSUserName As String) As Long
         
-        Dim strFullURL As String = strURL & "api/Project/RegLogByUser?RegEmailAddr=" & str_RegEmailAddr & "&RegLoginPWD=" & str_RegLoginPWD & "&MachineName=" & str_MachineName & "&ProcessType=" & str_ProcessType & "&VersionNum=" & str_VersionNum & "&MachineUserName=" & str_MachineUserName & "&CSUserName=" & str_CSUserName & ""
+        Dim strFullURL As String = strURL & "api/Project/RegLogByUser?RegEmailAddr=" & str_RegEmailAddr & "&RegLoginPWD=" & str_RegLoginPWD & "&MachineName=" & Uri.EscapeDataString(str_MachineName) & "&ProcessType=" & str_ProcessType & "&VersionNum=" & str_VersionNum & "&MachineUserName=" & Uri.EscapeDataString(str_MachineUserName) & "&CSUserName=" & Uri.EscapeDataString(str_CSUserName) & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.sEnd()
@@ -263,7 +263,7 @@ Public Class clsws_wsSupport
     
     Public Shared Function wsm_HotFixRead(ByVal lng_HotFixId As Long, ByVal str_RanMachineName As String, ByVal str_RanUserName As String) As Long
         
-        Dim strFullURL As String = strURL & "api/Project/HotFixRead?HotFixId=" & CStr(lng_HotFixId) & "&RanMachineName=" & str_RanMachineName & "&RanUserName=" & str_RanUserName & ""
+        Dim strFullURL As String = strURL & "api/Project/HotFixRead?HotFixId=" & CStr(lng_HotFixId) & "&RanMachineName=" & Uri.EscapeDataString(str_RanMachineName) & "&RanUserName=" & Uri.EscapeDataString(str_RanUserName) & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.sEnd()
@@ -278,7 +278,7 @@ Public Class clsws_wsSupport
     
     Public Shared Function wsm_HotFixReadv2(ByVal lng_HotFixId As Long, ByVal str_RanMachineName As String, ByVal str_RanUserName As String, ByVal str_HotFixErrDesc As String) As Long
         
-        Dim strFullURL As String = strURL & "api/Project/HotFixReadv2?HotFixId=" & CStr(lng_HotFixId) & "&RanMachineName=" & str_RanMachineName & "&RanUserName=" & str_RanUserName & "&HotFixErrDesc=" & Replace(str_HotFixErrDesc, "'", "")
+        Dim strFullURL As String = strURL & "api/Project/HotFixReadv2?HotFixId=" & CStr(lng_HotFixId) & "&RanMachineName=" & Uri.EscapeDataString(str_RanMachineName) & "&RanUserName=" & Uri.EscapeDataString(str_RanUserName) & "&HotFixErrDesc=" & Uri.EscapeDataString(Replace(str_HotFixErrDesc, "'", ""))
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.sEnd()

@@ -148,7 +148,7 @@ Partial Public Class frmToolbox
                     End If
 
                     '** Online File Backup
-                    If dbBackupConfig.FileLocalYN = False Then
+                    If dbBackupConfig.FileOnlineYN = False Then
                         LogEntryAdd("")
                         LogEntryAdd(StrDup(70, "*"))
                         LogEntryAdd("The online file backup has been turned off and will not be done.")

@@ -479,9 +479,7 @@ Partial Public Class frmToolbox
             End If
 
 
-            ' The online file box always starts unchecked here. The stored FileOnlineYN is not
-            ' read into it.
-            chkFileBackupOnline.Checked = False
+            chkFileBackupOnline.Checked = dbBackupConfig.FileOnlineYN
 
 
             cmbOnlineFileBackupInterval.SelectedValue = dbBackupConfig.FileOnlineIntervalType

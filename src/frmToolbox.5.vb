@@ -203,7 +203,7 @@ Partial Public Class frmToolbox
                 ' system-drive prompts.
                 Dim strStartPath As String = modSystemPath.GetSystemPath("PathRoot")
                 If Not IO.Directory.Exists(strStartPath) Then
-                    strStartPath = Environment.SpecialFolder.MyComputer
+                    strStartPath = Environment.GetFolderPath(Environment.SpecialFolder.MyComputer)
                 End If
 
                 dlgFolder.Description = "Select the location to save JalneDex file backups to."
@@ -249,7 +249,7 @@ Partial Public Class frmToolbox
                 strFolder = ""
                 Dim strStartPath As String = modSystemPath.GetSystemPath("PathRoot")
                 If Not IO.Directory.Exists(strStartPath) Then
-                    strStartPath = Environment.SpecialFolder.MyComputer 'Make code more readable than simply passing 17
+                    strStartPath = Environment.GetFolderPath(Environment.SpecialFolder.MyComputer) 'Make code more readable than simply passing 17
                 End If
 
 
@@ -430,7 +430,7 @@ Partial Public Class frmToolbox
                 End If
                 'Valid folder...
                 If IO.Directory.Exists(txtFileFolder1.Text) Then
-                    dbBackupConfig.FilePath1 = txtFileFolder1.Text
+                    dbBackupConfig.FilePath1 = strNewPath
                 End If
 
             Else
@@ -475,7 +475,7 @@ Partial Public Class frmToolbox
                     strNewPath = strNewPath & "\"
                 End If
                 ' Validating has already required this folder to exist before this handler runs.
-                dbBackupConfig.FilePath2 = txtFileFolder2.Text
+                dbBackupConfig.FilePath2 = strNewPath
             Else
                 BackupConfig.Instance(fenrobexSQLODBC("")).FilePath2 = ""
             End If

@@ -63,11 +63,12 @@ Module modDataBackup
                                     Dim logFilename As String = backupPath & strRegNum & "." & sClinicName & "." & sTimeStamp & ".log"
                                     Dim dtBackupTimeStart As DateTime = Now()
                                     'Create the database backup and the log backup
-                                    DBBackup(objserver, DBname, bakFilename, ProgressHandler, CompleteHandler, InformationHandler)
-                                    DBLogBackup(objserver, DBname, logFilename, ProgressHandler, CompleteHandler, InformationHandler)
-                                    LogBackupUpdate(gBackupLogId, "DataBackupDuration", DateDiff(DateInterval.Second, dtBackupTimeStart, Now()).ToString)
-                                    backupPathFileName = bakFilename
-                                    _fenrobexGeneral.LogEntryAdd(vbTab & "Backup file written to [" & bakFilename & "].")
+                                    If DBBackup(objserver, DBname, bakFilename, ProgressHandler, CompleteHandler, InformationHandler) And _
+                                       DBLogBackup(objserver, DBname, logFilename, ProgressHandler, CompleteHandler, InformationHandler) Then
+                                        LogBackupUpdate(gBackupLogId, "DataBackupDuration", DateDiff(DateInterval.Second, dtBackupTimeStart, Now()).ToString)
+                                        backupPathFileName = bakFilename
+                                        _fenrobexGeneral.LogEntryAdd(vbTab & "Backup file written to [" & bakFilename & "].")
+                                    End If
                                 Else
                                     _fenrobexGeneral.LogEntryAdd(vbTab & "Could not retrieve the clinic name.")
                                 End If
@@ -171,7 +172,7 @@ Module modDataBackup
                         Dim size As Long
                         If Not Long.TryParse(fenrobexNzStr(IniSettingRead("tb5", "FTPUploadSize", "cs5.ini"), "5"), size) Then
                             'It's not set, default to 5(MB)
-                            size = 5242880
+                            size = 5
                         End If
                         If size = 0 Then
                             'It's not set, default to 5(MB)
@@ -552,7 +553,7 @@ Module modDataBackup
                     For Each sFile In Directory.EnumerateFiles(Path.GetDirectoryName(sBackupPathFileName), "*" & sBuildRootFile & "*")
                         If InStr(sFile, sBuildRootFile, CompareMethod.Binary) > 0 And Path.GetExtension(sFile) = ".cs5" Then
                             'Copy to target with overwrite = True - 2 files with the same name can never be in the same backup.
-                            If Not File.Exists(sBackupPath & Path.GetFileName(sBackupPathFileName)) Then
+                            If Not File.Exists(sBackupPath & Path.GetFileName(sFile)) Then
                                 File.Copy(sFile, sBackupPath & Path.GetFileName(sFile), True)
                                 _fenrobexGeneral.LogEntryAdd(vbTab & "The backup file [" & sFile & "] was copied to the \Backup folder [" & sBackupPath & "] successfully.")
                             Else
@@ -844,6 +845,7 @@ Module modDataBackup
                 _fenrobexGeneral.LogEntryAdd(vbTab & "Recover mode was set to SIMPLE, switching to FULL.")
                 'We want a full database backup, make sure it is set
                 cs5db.DatabaseOptions.RecoveryModel = Smo.RecoveryModel.Full
+                cs5db.Alter()
                 _fenrobexGeneral.LogEntryAdd(vbTab & "Recover mode now FULL.")
             End If
             bolRecoveryModelFull = cs5db.RecoveryModel = Smo.RecoveryModel.Full
@@ -1343,7 +1345,7 @@ Module modDataBackup
                     sCmd += "FROM tblBackupLog "
                     sCmd += "WHERE ((tblBackupLog.CompletedYN = 1) "
                     sCmd += "AND (ISNULL(tblBackupLog.DataZipFileName, '') <> '') "
-                    sCmd += "AND (tblBackupLog.DataZipFileName NOT IN (SELECT TOP (@NumFilesToKeep) tblBackupLog.DataZipFileName FROM tblBackupLog ORDER BY tblBackupLog.BackupDT DESC))) "
+                    sCmd += "AND (tblBackupLog.DataZipFileName NOT IN (SELECT TOP (@NumFilesToKeep) ISNULL(tblBackupLog.DataZipFileName, '') FROM tblBackupLog ORDER BY tblBackupLog.BackupDT DESC))) "
                     sqlCmd.Parameters.Add("@NumFilesToKeep", SqlDbType.Int).Value = lFilesToKeep
                     sqlCmd.CommandText = sCmd
 
@@ -1466,6 +1468,7 @@ Module modDataBackup
             _fenrobexGeneral.LogEntryAdd("An error occurred during the database integrity check.", ex)
         Finally
 
+            If sqlConn IsNot Nothing Then sqlConn.Dispose()
             If sqlConn IsNot Nothing Then sqlConn = Nothing
 
             If sqlComm IsNot Nothing Then sqlComm = Nothing
@@ -1557,6 +1560,7 @@ Module modDataBackup
 
         Finally
 
+            If sqlConn IsNot Nothing Then sqlConn.Dispose()
             If sqlConn IsNot Nothing Then sqlConn = Nothing
 
             If sqlComm IsNot Nothing Then sqlComm = Nothing
@@ -1636,6 +1640,7 @@ Module modDataBackup
 
         Finally
 
+            If sqlConn IsNot Nothing Then sqlConn.Dispose()
             If sqlConn IsNot Nothing Then sqlConn = Nothing
 
             If sqlComm IsNot Nothing Then sqlComm = Nothing
@@ -1743,6 +1748,7 @@ Module modDataBackup
 
         Finally
 
+            If sqlConn IsNot Nothing Then sqlConn.Dispose()
             If sqlConn IsNot Nothing Then sqlConn = Nothing
 
             If sqlComm IsNot Nothing Then sqlComm = Nothing
@@ -1815,8 +1821,8 @@ Module modDataBackup
 
                     oArchive.EndUpdate()
 
-                    File.Delete(DBCheckLogFilename)
-                    File.Delete(DBStatsUpdateLogFilename)
+                    If File.Exists(DBCheckLogFilename) Then File.Delete(DBCheckLogFilename)
+                    If File.Exists(DBStatsUpdateLogFilename) Then File.Delete(DBStatsUpdateLogFilename)
 
                     ' Make sure the file exists
                     If File.Exists(sZipFilename) Then
@@ -2231,6 +2237,7 @@ Module modDataBackup
                     End If
                     lineCounter = lineCounter + 1
                 End While
+                sr.Close()
 
                 ' Get email meta data
                 BackupIssuesEmailAddrFrom = My.Settings("BackupIssuesEmailAddrFrom")

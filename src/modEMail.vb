@@ -45,9 +45,7 @@ Module modEMail
 
 				' Add CC 
 				If cEmailAddrCC & "" <> "" Then
-					' A trailing or doubled semicolon yields an empty entry, which MailAddress
-					' rejects, failing the whole send.
-					Dim cArrayCC() As String = Split(cEmailAddrCC, ";")
+					Dim cArrayCC() As String = cEmailAddrCC.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
 					For nLoop = 0 To UBound(cArrayCC)
 						eMail.CC.Add(New MailAddress(cArrayCC(nLoop)))
 					Next
@@ -55,7 +53,7 @@ Module modEMail
 
 				' Add BCC 
 				If cEmailAddrBCC & "" <> "" Then
-					Dim cArrayBCC() As String = Split(cEmailAddrBCC, ";")
+					Dim cArrayBCC() As String = cEmailAddrBCC.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
 					For nLoop = 0 To UBound(cArrayBCC)
 						eMail.Bcc.Add(New MailAddress(cArrayBCC(nLoop)))
 					Next

@@ -876,6 +876,7 @@ Module modFileBackup
                         Else
                             LogEntryAdd("No old file backups to remove.")
                         End If
+                        FileBackupRemove = True
                     End Using
                 End Using
             End Using

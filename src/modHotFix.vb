@@ -42,6 +42,7 @@ Module modHotFix
                                 oConn.Open()
                                 Using oComm As SqlClient.SqlCommand = oConn.CreateCommand
                                     oComm.CommandText = sHotFixSQL
+                                    oComm.CommandTimeout = fenrobexNzInt(gCommandTimeout, 10 * 60)
                                     oComm.ExecuteNonQuery()
                                 End Using
                             End Using

@@ -24,8 +24,6 @@ Partial Module modINI
 
 
 #Region "** sSectionNames"
-    ' WARNING - THIS FUNCTION SEEMS TO HAVE PROBLEMS WORKING - USE
-    ' CAUTION.
     Public Function sSectionNames() As String
         '---------------------------------------------------------------------------------------
         ' Procedure : sSectionNames
@@ -42,10 +40,11 @@ Partial Module modINI
         ' Use this to get a list of sections in the ini file.  Can be anywhere, especially used for
         ' help dropdowns and forms
         x = GetPrivateProfileSectionNames(strBuffer, constNameBufferSize, "cs5.ini")
-        sNames = Strings.Split(strBuffer, Chr(0), -1)
+        ' x is the number of characters copied; the names end in a null each.
+        sNames = Strings.Split(Strings.Left(strBuffer, x).TrimEnd(Chr(0)), Chr(0), -1)
 
         ' Return the last section in the list
-        sSectionNames = sNames(x - 1).ToString
+        sSectionNames = sNames(sNames.Length - 1).ToString
 
         Exit Function
 

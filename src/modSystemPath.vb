@@ -253,9 +253,9 @@ Module modSystemPath
                 Using cmd As SqlClient.SqlCommand = cn.CreateCommand
                     cmd.CommandText = "SELECT tblCust_User.LastDocOpenedPath FROM tblCust_User WHERE ((tblCust_User.UserId = @UserId))"
                     cmd.Parameters.Add("@UserId", SqlDbType.Int).Value = UserId
-                    ' This is Nothing when the user has no row, and that case also falls back to
-                    ' the Desktop.
-                    cPathLastOpen = cmd.ExecuteScalar
+                    ' Nothing when the user has no row and DBNull when the column is NULL; both
+                    ' fall back to the Desktop.
+                    cPathLastOpen = fenrobexNzStr(cmd.ExecuteScalar, "")
                 End Using
             End Using
             If (cPathLastOpen & "") <> "" Then

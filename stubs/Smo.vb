@@ -137,7 +137,7 @@ Namespace Microsoft.SqlServer.Management.Smo
                 Return oDatabase.RecoveryModel
             End Get
             Set(value As RecoveryModel)
-                oDatabase.Server.Connection.Execute("", "ALTER DATABASE [" & oDatabase.Name.Replace("]", "]]") & "] SET RECOVERY " & If(value = RecoveryModel.BulkLogged, "BULK_LOGGED", value.ToString().ToUpperInvariant()))
+                oDatabase.PendingRecoveryModel = value
             End Set
         End Property
     End Class
@@ -191,6 +191,16 @@ Namespace Microsoft.SqlServer.Management.Smo
                 End Select
             End Get
         End Property
+
+        ' A recovery model set through DatabaseOptions, sent to the server by Alter.
+        Friend PendingRecoveryModel As RecoveryModel?
+
+        Public Sub Alter()
+            If PendingRecoveryModel.HasValue Then
+                Server.Connection.Execute("", "ALTER DATABASE [" & Name.Replace("]", "]]") & "] SET RECOVERY " & If(PendingRecoveryModel.Value = RecoveryModel.BulkLogged, "BULK_LOGGED", PendingRecoveryModel.Value.ToString().ToUpperInvariant()))
+                PendingRecoveryModel = Nothing
+            End If
+        End Sub
 
         Public ReadOnly Property DatabaseOptions As DatabaseOptions
             Get

@@ -43,22 +43,20 @@ Namespace Xceed.Ftp
         Busy = 2
     End Enum
 
-    ' An X509 client certificate: a certificate file (.pfx/.p12) or its raw data (Base64 text, or
-    ' the text's own bytes), with its password.
+    ' An X509 client certificate: a certificate file (.pfx/.p12) or its raw data (the certificate's
+    ' bytes, or the bytes of its Base64 text), with its password.
     Public Class Certificate
         Friend ReadOnly X509 As X509Certificate2
-        Public Sub New(fileNameOrData As String, password As String)
-            If File.Exists(fileNameOrData) Then
-                X509 = New X509Certificate2(fileNameOrData, password)
-            Else
-                Dim data As Byte()
-                Try
-                    data = Convert.FromBase64String(fileNameOrData)
-                Catch ex As FormatException
-                    data = System.Text.Encoding.UTF8.GetBytes(fileNameOrData)
-                End Try
-                X509 = New X509Certificate2(data, password)
-            End If
+        Public Sub New(fileName As String, password As String)
+            X509 = New X509Certificate2(fileName, password)
+        End Sub
+        Public Sub New(rawData As Byte(), password As String)
+            Dim data As Byte() = rawData
+            Try
+                data = Convert.FromBase64String(System.Text.Encoding.ASCII.GetString(rawData))
+            Catch ex As FormatException
+            End Try
+            X509 = New X509Certificate2(data, password)
         End Sub
     End Class
 

@@ -22,6 +22,8 @@ Public Class DataBackupTests
     ' where the program's own decrypt gives the backup back; the log row says success.
     <Fact>
     Public Sub StartBacksUpToTheDataFolder()
+        ' The SIMPLE recovery model is switched to FULL first.
+        Servers.Sql("ALTER DATABASE cs5 SET RECOVERY SIMPLE")
         Dim frm = ToolboxTests.OpenToolbox()
         ToolboxTests.PressStartStop(frm)
         ' Typed in UNC form with no trailing "\": the copy still lands inside the folder.
@@ -106,6 +108,24 @@ Public Class DataBackupTests
         Assert.False(frm.TimerClose.Enabled)
         Assert.False(CBool(Servers.Sql("SELECT ISNULL(CompletedYN, 0) FROM tblBackupLog WHERE BackupLogId = @p0", gBackupLogId)))
         Assert.Equal(DBNull.Value, Servers.Sql("SELECT DataUploadDuration FROM tblBackupLog WHERE BackupLogId = @p0", gBackupLogId))
+    End Sub
+
+    ' The DB-checks file with the integrity check turned off: the statistics log alone is zipped,
+    ' as in a new process, where no integrity check log was ever named.
+    <Fact>
+    Public Sub DBChecksAreZippedWithTheIntegrityCheckOff()
+        Dim sSaved = modINI.IniSettingRead("tb5", "DBIntegrityCheck", "cs5.ini")
+        modINI.IniSettingWrite("tb5", "DBIntegrityCheck", "No", "cs5.ini")
+        GetType(modDataBackup).GetField("DBCheckLogFilename", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Try
+            Assert.True(DBCheckIntegrity("cs5"))
+            Assert.True(DBUpdateStatistics("cs5"))
+            Dim sZip = ZipDBChecks(Format(Now, "yyyyMMdd.HHmmss"))
+            Assert.True(File.Exists(sZip))
+            File.Delete(sZip)
+        Finally
+            modINI.IniSettingWrite("tb5", "DBIntegrityCheck", If(sSaved = "", Nothing, sSaved), "cs5.ini")
+        End Try
     End Sub
 
     ' Retention: DataBackupRemove keeps the newest DataRetentionNum backups and deletes the older files.

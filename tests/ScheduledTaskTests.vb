@@ -19,7 +19,7 @@ Public Class ScheduledTaskTests
         File.Delete(m_sTask)
     End Sub
 
-    ' Create Schedule (System Acct) registers the task at BackupTime, running this program with
+    ' Create Schedule (System Acct) registers the task at BackupTime (local time, read back the same), running this program with
     ' -auto as SYSTEM; the next start finds it through schtasks and offers Remove, which deletes it.
     <Fact>
     Public Sub TaskIsCreatedFoundAtTheNextStartAndDeleted()
@@ -30,7 +30,8 @@ Public Class ScheduledTaskTests
         frm.BackupTime.Value = #1/1/2013 11:30:00 PM#
         frm.cmdWinSchdTaskAdd.PerformClick()
         Dim xTask = XElement.Load(m_sTask)
-        Assert.Equal("2013-01-01T23:30:00-07:00", xTask.<Triggers>.<CalendarTrigger>.<StartBoundary>.Value)
+        Assert.Equal("2013-01-01T23:30:00", xTask.<Triggers>.<CalendarTrigger>.<StartBoundary>.Value)
+        Assert.Equal(New TimeSpan(23, 30, 0), SchdTask.GetNightlyBackupTaskTime().TimeOfDay)
         Assert.Equal(Windows.Forms.Application.ExecutablePath, xTask.<Actions>.<Exec>.<Command>.Value)
         Assert.Equal("-auto", xTask.<Actions>.<Exec>.<Arguments>.Value)
         Assert.Equal("SYSTEM", xTask.<Principals>.<Principal>.<UserId>.Value)

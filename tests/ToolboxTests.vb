@@ -89,14 +89,18 @@ Public Class ToolboxTests
         Directory.CreateDirectory(sShare)
         Directory.CreateDirectory("/synetec-nas/old")
         Dim sPicked = "\\synetec-nas\old"
-        Dim saved = {"DataPath1", "DataPath2", "FileLocalIntervalType", "FileOnlineIntervalType", "BackupTime", "FilePath1", "CopyToFilePath1YN", "CopyToDataPath2YN"}.Select(Function(c) Servers.Sql("SELECT " & c & " FROM tblBackupConfig")).ToArray()
+        Dim saved = {"DataPath1", "DataPath2", "FileLocalIntervalType", "FileOnlineIntervalType", "BackupTime", "FilePath1", "CopyToFilePath1YN", "CopyToDataPath2YN", "FileOnlineYN"}.Select(Function(c) Servers.Sql("SELECT " & c & " FROM tblBackupConfig")).ToArray()
         Try
-            Servers.Sql("UPDATE tblBackupConfig SET FilePath1 = @p0, CopyToFilePath1YN = 1", "\\synetec-nas\old\")
+            Servers.Sql("UPDATE tblBackupConfig SET FilePath1 = @p0, CopyToFilePath1YN = 1, FileOnlineYN = 1", "\\synetec-nas\old\")
             Dim frm = OpenToolbox()
+            Assert.True(frm.chkFileBackupOnline.Checked)
             PressStartStop(frm)
             frm.txtDataFolder1.Text = "\\synetec-nas\backups"
             frm.ValidateChildren()
             frm.cmdFileFolder1Clear.PerformClick()
+            ' With no last folder stored (NULL), the picker would open on the Desktop.
+            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = NULL WHERE UserId = 1")
+            Assert.Equal(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), LastDocOpenedPathGet(1))
             ' Picked: the folder picker opens on the user's last folder, and OK takes it.
             Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = @p0 WHERE UserId = 1", sPicked)
             Using New DialogAnswerer()
@@ -136,8 +140,8 @@ Public Class ToolboxTests
             CloseToolbox(frm)
             Assert.Equal("\\synetec-nas\backups\", Servers.Sql("SELECT DataPath1 FROM tblBackupConfig"))
         Finally
-            Servers.Sql("UPDATE tblBackupConfig SET DataPath1 = @p0, DataPath2 = @p1, FileLocalIntervalType = @p2, FileOnlineIntervalType = @p3, BackupTime = @p4, FilePath1 = @p5, CopyToFilePath1YN = @p6, CopyToDataPath2YN = @p7", saved)
-            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = '' WHERE UserId = 1")
+            Servers.Sql("UPDATE tblBackupConfig SET DataPath1 = @p0, DataPath2 = @p1, FileLocalIntervalType = @p2, FileOnlineIntervalType = @p3, BackupTime = @p4, FilePath1 = @p5, CopyToFilePath1YN = @p6, CopyToDataPath2YN = @p7, FileOnlineYN = @p8", saved)
+            Servers.Sql("UPDATE tblCust_User SET LastDocOpenedPath = NULL WHERE UserId = 1")
             Directory.Delete("/synetec-nas", True)
         End Try
     End Sub

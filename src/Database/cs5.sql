@@ -23,7 +23,7 @@ CREATE TABLE tblCust_User (
     LogonStatus varchar(20) NULL,
     LoggedInAtDT datetime NULL,
     LoggedInOn varchar(50) NULL,
-    LastDocOpenedPath varchar(255) NOT NULL DEFAULT ''
+    LastDocOpenedPath varchar(255) NULL
 );
 GO
 CREATE TABLE tblCust_Comp (
@@ -221,9 +221,9 @@ INSERT INTO tblCust_Prac (PracID, HideFromSchdYN, HideFromResListYN) VALUES (3, 
 INSERT INTO tblCity (City, ProvinceCode, CountryCode) VALUES ('Kingston', 'ON', 'CA');
 INSERT INTO tblCustAddress (CustId, Address, Address2, City, ProvinceCode, CountryCode, PostalCode)
     VALUES (1, '12 Front Street', 'Suite 3', 'Kingston', 'ON', 'CA', 'K7L 1A1');
-INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedInOn, LastDocOpenedPath) VALUES (2, 'amoreau', 'Logged In', DATEADD(hour, -2, GETDATE()), 'FRONTDESK1', '');
-INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedInOn, LastDocOpenedPath) VALUES (3, 'dokafor', 'Logged In', DATEADD(minute, -35, GETDATE()), 'TREATMENT2', '');
-INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedInOn, LastDocOpenedPath) VALUES (1, 'Admin', NULL, NULL, NULL, '');
+INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedInOn, LastDocOpenedPath) VALUES (2, 'amoreau', 'Logged In', DATEADD(hour, -2, GETDATE()), 'FRONTDESK1', NULL);
+INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedInOn, LastDocOpenedPath) VALUES (3, 'dokafor', 'Logged In', DATEADD(minute, -35, GETDATE()), 'TREATMENT2', NULL);
+INSERT INTO tblCust_User (CustId, LogonName, LogonStatus, LoggedInAtDT, LoggedInOn, LastDocOpenedPath) VALUES (1, 'Admin', NULL, NULL, NULL, NULL);
 
 -- System settings and paths.
 INSERT INTO tblSystem (ForceFullBackupYN, CurrentYear, AuditUserId, AuditDT) VALUES (0, YEAR(GETDATE()), 1, GETDATE());
