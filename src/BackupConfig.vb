@@ -277,7 +277,7 @@ Public NotInheritable Class BackupConfig
       End Using
 
     Catch ex As Exception
-      _fenrobexError.fenrobexErr(0, ex.Message, 16, "", "")
+      _fenrobexError.fenrobexErr(0, ex.Message, vbCritical, "", "")
       _fenrobexGeneral.LogEntryAdd("An error occurred loading the configuration from the database.", ex)
     End Try
 
@@ -389,7 +389,7 @@ Public NotInheritable Class BackupConfig
       _fenrobexGeneral.LogEntryAdd("Saved the backup configuration.")
 
     Catch ex As Exception
-      _fenrobexError.fenrobexErr(0, ex.Message, 16, "", "")
+      _fenrobexError.fenrobexErr(0, ex.Message, vbCritical, "", "")
       _fenrobexGeneral.LogEntryAdd("An error occurred saving the configuration to the database.", ex)
     Finally
       ' The separator line is logged whether the save succeeded or failed.

@@ -34,7 +34,7 @@ Partial Public Class frmToolbox
 
         Catch ex As Exception
             ' Startup errors are shown and logged, but the form still opens.
-            fenrobexErr(0, ex.Message, 16)
+            fenrobexErr(0, ex.Message, vbCritical)
             LogEntryAdd("Error during startup: ", ex)
         End Try
     End Sub
@@ -77,7 +77,7 @@ Partial Public Class frmToolbox
                 LogEntryAdd("User manually started the backup.")
             End If
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16)
+            fenrobexErr(0, ex.Message, vbCritical)
             LogEntryAdd("An error occurred during a user request. (Cancel/Close/Start/Stop).", ex)
         Finally
             ' Busy state is cleared even when a handler step raises an exception.
@@ -227,7 +227,7 @@ Partial Public Class frmToolbox
                 lStartCountDown = lStartCountDown - 1
             End If
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16)
+            fenrobexErr(0, ex.Message, vbCritical)
             LogEntryAdd("An error occurred in the start timer.", ex)
         End Try
     End Sub
@@ -510,7 +510,7 @@ Partial Public Class frmToolbox
 
         Catch ex As Exception
             DataBackup = False
-            fenrobexErr(0, ex.Message, 16)
+            fenrobexErr(0, ex.Message, vbCritical)
             LogEntryAdd("An error occurred during the database backup.", ex)
         Finally
             If Not fiBacFile Is Nothing Then
@@ -565,7 +565,7 @@ Partial Public Class frmToolbox
             ' A failed size query, including a null result that CDbl cannot convert, reports no
             ' second pass. Verification then happens only when uploading.
             SecondPassNeeded = False
-            fenrobexErr(0, ex.Message, 16)
+            fenrobexErr(0, ex.Message, vbCritical)
             LogEntryAdd("An error occurred checking to see if a second pass was needed.", ex)
         Finally
             LogEntryAdd(vbTab & StrDup(80, "-"))

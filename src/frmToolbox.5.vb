@@ -26,7 +26,7 @@ Partial Public Class frmToolbox
                 cmdFileFolder2Clear.Enabled = dbBackupConfig.FileLocalYN
             End If
         Catch ex As Exception
-            fenrobexErr(Err.Number, ex.ToString, 16, "", "")
+            fenrobexErr(Err.Number, ex.ToString, vbCritical, "", "")
             LogEntryAdd("Error unable to update the local backup flag.", ex)
         End Try
     End Sub
@@ -100,7 +100,7 @@ Partial Public Class frmToolbox
                 End While
             End Using
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error unable to set the shared backup folder.", ex)
         End Try
     End Sub
@@ -185,7 +185,7 @@ Partial Public Class frmToolbox
                 End While
             End Using
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Unable to set the second user specified data backup folder.", ex)
         End Try
 
@@ -235,7 +235,7 @@ Partial Public Class frmToolbox
 
                 End While
             Catch ex As Exception
-                fenrobexErr(Nothing, ex.Message, 16, "", "")
+                fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
                 LogEntryAdd("Unable to set the first user specified file backup folder.", ex)
             End Try
         End Using
@@ -282,7 +282,7 @@ Partial Public Class frmToolbox
 
                 End While
             Catch ex As Exception
-                fenrobexErr(Nothing, ex.Message, 16, "", "")
+                fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
                 LogEntryAdd("Unable to set the second user specified file backup folder.", ex)
             End Try
         End Using
@@ -301,7 +301,7 @@ Partial Public Class frmToolbox
                 End If
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error saving the scheduled task backup time: ", ex)
         End Try
     End Sub
@@ -325,7 +325,7 @@ Partial Public Class frmToolbox
                 BackupConfig.Instance(fenrobexSQLODBC("")).DataPath1 = ""
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error updating the first data folder location", ex)
         End Try
     End Sub
@@ -363,7 +363,7 @@ Partial Public Class frmToolbox
                 End If
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error validating the first data backup folder", ex)
         End Try
     End Sub
@@ -385,7 +385,7 @@ Partial Public Class frmToolbox
                 BackupConfig.Instance(fenrobexSQLODBC("")).DataPath2 = ""
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error updating the second data folder location.", ex)
         End Try
     End Sub
@@ -416,7 +416,7 @@ Partial Public Class frmToolbox
                 'updated with empty data folder, valid...
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error validating the second data backup folder", ex)
         End Try
     End Sub
@@ -437,7 +437,7 @@ Partial Public Class frmToolbox
                 BackupConfig.Instance(fenrobexSQLODBC("")).FilePath1 = ""
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error updating the first file folder location", ex)
         End Try
     End Sub
@@ -461,7 +461,7 @@ Partial Public Class frmToolbox
                 'Empty file folder, valid
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error validating the first file backup folder", ex)
         End Try
     End Sub
@@ -480,7 +480,7 @@ Partial Public Class frmToolbox
                 BackupConfig.Instance(fenrobexSQLODBC("")).FilePath2 = ""
             End If
         Catch ex As Exception
-            fenrobexErr(Err.Number, ex.ToString, 16, "", "")
+            fenrobexErr(Err.Number, ex.ToString, vbCritical, "", "")
             LogEntryAdd("Error updating the second file folder location: ", ex)
         End Try
     End Sub
@@ -503,7 +503,7 @@ Partial Public Class frmToolbox
                 'Empty folder, valid save
             End If
         Catch ex As Exception
-            fenrobexErr(Err.Number, ex.ToString, 16, "", "")
+            fenrobexErr(Err.Number, ex.ToString, vbCritical, "", "")
             LogEntryAdd("Error validating the second file backup folder: ", ex)
         End Try
 
@@ -552,7 +552,7 @@ Partial Public Class frmToolbox
                 e.Cancel = True
             End If
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occured validating the local file interval length.")
 
         Finally
@@ -570,7 +570,7 @@ Partial Public Class frmToolbox
             'Provide the user with the abilty to double click to modify the setting
             cmdDataFolder1.PerformClick()
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred selecting the first database backup folder.")
         End Try
     End Sub
@@ -579,7 +579,7 @@ Partial Public Class frmToolbox
             'Provide the user with the abilty to double click to modify the setting
             cmdDataFolder2.PerformClick()
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred selecting the second database backup folder.")
         End Try
     End Sub
@@ -588,7 +588,7 @@ Partial Public Class frmToolbox
             'Provide the user with the abilty to double click to modify the setting
             cmdFileFolder1.PerformClick()
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred selecting the first file backup folder.")
         End Try
     End Sub
@@ -598,7 +598,7 @@ Partial Public Class frmToolbox
             'Provide the user with the abilty to double click to modify the setting
             cmdFileFolder2.PerformClick()
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred selecting the second file backup folder.")
         End Try
     End Sub
@@ -613,7 +613,7 @@ Partial Public Class frmToolbox
             'Open the task scheduler application
             System.Diagnostics.Process.Start(System.Environment.GetEnvironmentVariable("windir") & "\system32\taskschd.msc", "/s")
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred opening the task scheduler.")
         End Try
     End Sub
@@ -629,7 +629,7 @@ Partial Public Class frmToolbox
             chkDataFolder1.Checked = False
             dbBackupConfig.DataPath1 = txtDataFolder1.Text
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred clearing the data folder 1 field.")
         End Try
 
@@ -642,7 +642,7 @@ Partial Public Class frmToolbox
             chkDataFolder2.Checked = False
             dbBackupConfig.DataPath2 = txtDataFolder2.Text
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred clearing the data folder 2 field.")
         End Try
 
@@ -659,7 +659,7 @@ Partial Public Class frmToolbox
             chkFileFolder1.Checked = False
             dbBackupConfig.FilePath1 = txtFileFolder1.Text
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred clearing the file folder 1 field.")
         End Try
     End Sub
@@ -671,7 +671,7 @@ Partial Public Class frmToolbox
             chkFileFolder2.Checked = False
             dbBackupConfig.FilePath2 = txtFileFolder2.Text
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred clearing the file folder 2 field.")
         End Try
 
@@ -688,7 +688,7 @@ Partial Public Class frmToolbox
             lStartCountDown = 10
             frmToolbox_Shown(sender, e)
         Catch ex As Exception
-            fenrobexErr(Nothing, ex.Message, 16, "", "")
+            fenrobexErr(Nothing, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred refreshing the Logged In User List")
         End Try
     End Sub

@@ -51,7 +51,7 @@ Module modFileBackup
 
         Catch ex As Exception
             GetLastFileBackupInfo = "Last local file backup information is not available."
-            fenrobexErr(Err.Number, ex.ToString, 16, "", "")
+            fenrobexErr(Err.Number, ex.ToString, vbCritical, "", "")
             LogEntryAdd("Error looking up the last local file backup information", ex)
         End Try
 
@@ -110,7 +110,7 @@ Module modFileBackup
 
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error finding the date to start the file backup from: ", ex)
 
         Finally
@@ -213,7 +213,7 @@ Module modFileBackup
             Return sExt
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd(vbTab & "Error determining the file backup interval type.", ex)
         Finally
             LogEntryAdd(vbTab & "File backup interval type [" & sIntervalTypeCode & "]")
@@ -250,7 +250,7 @@ Module modFileBackup
             End Using
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error looking up the previous backup date: ", ex)
         Finally
             GetPreviousBackupDate = dtBackupDate
@@ -286,7 +286,7 @@ Module modFileBackup
                 End Using
             End Using
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd(vbTab & "Error looking up the previous full backup date: ", ex)
         Finally
             GetPreviousFullBackupDate = dtBackupDate
@@ -332,7 +332,7 @@ Module modFileBackup
 
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd(vbTab & "Error looking up the file backup interval type: ", ex)
         Finally
             GetFileIntervalTypeCode = sIntervalType
@@ -375,7 +375,7 @@ Module modFileBackup
             Return sFolderList
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error retrieving the folders to back up: ", ex)
             Return sFolderList
         End Try
@@ -491,7 +491,7 @@ Module modFileBackup
 
                     ZipDataFolders = True
                 Else
-                    fenrobexMsgBox("Unable to find zipped file - please contact technical support - your files have NOT been backed up!!" & vbCrLf & "(ZipDataFile)", 16, "")
+                    fenrobexMsgBox("Unable to find zipped file - please contact technical support - your files have NOT been backed up!!" & vbCrLf & "(ZipDataFile)", vbCritical, "")
                     LogEntryAdd(vbTab & "Unable to find zipped file" & vbCrLf & vbTab & "[" & sZipPathFileName & "]")
                     Exit Function
                 End If
@@ -502,7 +502,7 @@ Module modFileBackup
 
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd(vbTab & "Error zipping the data files: ", ex)
             ZipDataFolders = False
         Finally
@@ -587,37 +587,37 @@ Module modFileBackup
 #Region "Error Handling"
 
         Catch ex As Xceed.Ftp.FtpAbortException
-            fenrobexMsgBox("Send Data has been cancelled as requested.  Support does NOT have your data.", 64, "")
+            fenrobexMsgBox("Send Data has been cancelled as requested.  Support does NOT have your data.", vbInformation, "")
             LogEntryAdd("FTP send cancelled.")
             SendFileFTP = False
 
         Catch ex As Xceed.Ftp.FtpInternalException
-            fenrobexErr(0, ex.ToString, 16, "", "")
+            fenrobexErr(0, ex.ToString, vbCritical, "", "")
             LogEntryAdd("FTP internal error.", ex)
             SendFileFTP = False
 
         Catch ex As Xceed.Ftp.FtpInvalidStateException
-            fenrobexErr(0, ex.ToString, 16, "", "")
+            fenrobexErr(0, ex.ToString, vbCritical, "", "")
             LogEntryAdd("FTP internal error", ex)
             SendFileFTP = False
 
         Catch ex As Xceed.Ftp.FtpReplyException
-            fenrobexErr(0, ex.ToString, 16, "", "")
+            fenrobexErr(0, ex.ToString, vbCritical, "", "")
             LogEntryAdd("FTP reply error: " & ex.Reply.ToString, ex)
             SendFileFTP = False
 
         Catch ex As Xceed.Ftp.FtpTimeoutException
-            fenrobexErr(0, ex.ToString, 16, "", "")
+            fenrobexErr(0, ex.ToString, vbCritical, "", "")
             LogEntryAdd("FTP timed out.", ex)
             SendFileFTP = False
 
         Catch ex As Xceed.Ftp.FtpException
-            fenrobexErr(0, ex.ToString, 16, "", "")
+            fenrobexErr(0, ex.ToString, vbCritical, "", "")
             LogEntryAdd("FTP error.", ex)
             SendFileFTP = False
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd("Error.", ex)
             SendFileFTP = False
 #End Region
@@ -801,7 +801,7 @@ Module modFileBackup
             End If
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd(vbTab & "An error occurred backing up the file folders locally.", ex)
         Finally
             LogEntryAdd(vbTab & StrDup(80, "-"))
@@ -882,7 +882,7 @@ Module modFileBackup
             End Using
 
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occured removing old file backups.")
         Finally
             LogEntryAdd(StrDup(80, "-"))
@@ -923,7 +923,7 @@ Module modFileBackup
             End Using
         Catch ex As Exception
             lChunkSizeInB = 5242880
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd(vbTab & "An error occurred backing up the file folders locally.", ex)
         Finally
             GetFileSplitSizeB = lChunkSizeInB
@@ -957,7 +957,7 @@ Module modFileBackup
 
         Catch ex As Exception
             GetForceBackup = False
-            fenrobexErr(Err.Number, ex.ToString, 16, "", "")
+            fenrobexErr(Err.Number, ex.ToString, vbCritical, "", "")
             LogEntryAdd("Error looking up the force file backup setting.", ex)
         End Try
 

@@ -109,7 +109,7 @@ Partial Module modINI
                     If sHoldString2.ToUpper = My.Computer.Name.ToUpper Then
                         LogEntryAdd(vbTab & "v5 -> SQLServerMachine [" & sHoldString2 & "] matches the current machine name, this machine can back up.")
                     Else
-                        fenrobexMsgBox("The machine name in the config file [" & sHoldString2 & "] does not match this machine's name [" & My.Computer.Name & "]", 48, "")
+                        fenrobexMsgBox("The machine name in the config file [" & sHoldString2 & "] does not match this machine's name [" & My.Computer.Name & "]", vbExclamation, "")
                         LogEntryAdd(vbTab & "Warning: The machine name in the config file [" & sHoldString2 & "] does not match this machine's name [" & My.Computer.Name & "]")
                         sHoldString1 &= ", SQLServerMachine"
                     End If
@@ -175,20 +175,20 @@ Partial Module modINI
 
                 If Not String.IsNullOrWhiteSpace(sHoldString1) Then
                     sHoldString1 = Right(sHoldString1, Len(sHoldString1) - 2)
-                    fenrobexMsgBox("The following config file values are missing or invalid: " & vbCrLf & sHoldString1 & "." & vbCrLf & "Either add these entries manually or run JalneDex and update your keys and system path settings." & vbCrLf & "The backup utility will now close.", 48, "")
+                    fenrobexMsgBox("The following config file values are missing or invalid: " & vbCrLf & sHoldString1 & "." & vbCrLf & "Either add these entries manually or run JalneDex and update your keys and system path settings." & vbCrLf & "The backup utility will now close.", vbExclamation, "")
                     LogEntryAdd(vbTab & "Error: The following config file values are missing: " & vbCrLf & vbTab & sHoldString1 & vbCrLf & vbTab & "Either add these entries manually or run JalneDex and update your keys and system path settings.")
                 Else
                     CheckIniSettings = True
                 End If
             Else
-                fenrobexMsgBox("The config file [" & My.Application.Info.DirectoryPath & "\cs5.ini] is missing.", 48, "")
+                fenrobexMsgBox("The config file [" & My.Application.Info.DirectoryPath & "\cs5.ini] is missing.", vbExclamation, "")
                 LogEntryAdd(vbTab & "Error: The config [" & My.Application.Info.DirectoryPath & "\cs5.ini] is missing.")
             End If
 
             LogEntryAdd("cs5.ini check complete.")
             LogEntryAdd(StrDup(80, "-"))
         Catch ex As Exception
-            fenrobexErr(0, ex.Message, 16, "", "")
+            fenrobexErr(0, ex.Message, vbCritical, "", "")
             LogEntryAdd("An error occurred checking the ini settings.", ex)
         End Try
 
