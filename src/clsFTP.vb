@@ -22,7 +22,7 @@ Public Class clsFTP
         Dim res As New Vars
         Try
             'set ftp defaults
-            res.ftpPort = _fenrobexDataManipulation.fenrobexNzStr(modINI.IniSettingRead("csbu", "ftpPort", "cs5.ini"), 221)
+            res.ftpPort = _fenrobexDataManipulation.fenrobexNzStr(modINI.IniSettingRead("csbu", "ftpPort", "cs5.ini"), gFtpPort)
             res.ftpHostName = _fenrobexDataManipulation.fenrobexNzStr(modINI.IniSettingRead("csbu", "ftpHostName", "cs5.ini"), "ftp.storage.example")
             ' The default user name and password are built from the current date, so they change
             ' each month.

@@ -240,7 +240,7 @@ Partial Public Class frmToolbox
                             If Not DateTime.TryParse(IniSettingRead("tb5", "LastBackupDT", "cs5.ini"), dtLastBackup) Then
                                 ' With no readable LastBackupDT, a fixed early date is stored so
                                 ' the seeded log row still has a BackupDT.
-                                dtLastBackup = #1/1/1990#
+                                dtLastBackup = dtBackupMinDate
                             End If
 
                             'Size

@@ -67,7 +67,7 @@ Module modFileBackup
 
         Dim sIntervalTypeCode As String
 
-        GetFileBackupStartDate = #1/1/1990#
+        GetFileBackupStartDate = dtBackupMinDate
 
         Try
 
@@ -75,7 +75,7 @@ Module modFileBackup
 
             If GetForceBackup() Then
                 LogEntryAdd("User requested a forced full backup.")
-                GetFileBackupStartDate = #1/1/1990#
+                GetFileBackupStartDate = dtBackupMinDate
                 Exit Function
             End If
 
@@ -88,23 +88,23 @@ Module modFileBackup
 
             Select Case sIntervalTypeCode
                 Case "day"
-                    GetFileBackupStartDate = #1/1/1990#
+                    GetFileBackupStartDate = dtBackupMinDate
                 Case "week"
-                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= 7 Then
+                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= BackupInterval.Weekly Then
                         'Back everything up once the last full backup is a week old.
-                        GetFileBackupStartDate = #1/1/1990#
+                        GetFileBackupStartDate = dtBackupMinDate
                     End If
                 Case "mo"
-                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= 28 Then
-                        GetFileBackupStartDate = #1/1/1990#
+                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= BackupInterval.Monthly Then
+                        GetFileBackupStartDate = dtBackupMinDate
                     End If
                 Case "bimo"
-                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= 56 Then
-                        GetFileBackupStartDate = #1/1/1990#
+                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= BackupInterval.BiMonthly Then
+                        GetFileBackupStartDate = dtBackupMinDate
                     End If
                 Case "qtr"
-                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= 84 Then
-                        GetFileBackupStartDate = #1/1/1990#
+                    If DateDiff(DateInterval.Day, dtPreviousFullBackupDate, Now) >= BackupInterval.Quarterly Then
+                        GetFileBackupStartDate = dtBackupMinDate
                     End If
             End Select
 
@@ -179,19 +179,19 @@ Module modFileBackup
                     sIntervalTypeCode = GetFileIntervalTypeCode(bOnline)
                 Else
                     'If we are in the fourth quarter interval, back up this quarter's files.
-                    If lDiff Mod 84 = 0 AndAlso enBackupInterval = BackupInterval.Quarterly Then
+                    If lDiff Mod BackupInterval.Quarterly = 0 AndAlso enBackupInterval = BackupInterval.Quarterly Then
                         sIntervalTypeCode = "Qtr"
                     End If
                     'If we are in the second or fourth bi-monthly interval, back up this bi-month's files.
-                    If lDiff Mod 56 = 0 AndAlso enBackupInterval = BackupInterval.BiMonthly Then
+                    If lDiff Mod BackupInterval.BiMonthly = 0 AndAlso enBackupInterval = BackupInterval.BiMonthly Then
                         sIntervalTypeCode = "BiMo"
                     End If
                     'If we are in the last day of the month, back up this month's files.
-                    If lDiff Mod 28 = 0 AndAlso enBackupInterval = BackupInterval.Monthly Then
+                    If lDiff Mod BackupInterval.Monthly = 0 AndAlso enBackupInterval = BackupInterval.Monthly Then
                         sIntervalTypeCode = "Mo"
                     End If
                     'If we are in the last day of the week, back up this week's files.
-                    If lDiff Mod 7 = 0 AndAlso enBackupInterval = BackupInterval.Weekly Then
+                    If lDiff Mod BackupInterval.Weekly = 0 AndAlso enBackupInterval = BackupInterval.Weekly Then
                         sIntervalTypeCode = "Week"
                     End If
                 End If
@@ -226,7 +226,7 @@ Module modFileBackup
 
     Private Function GetPreviousBackupDate() As Date
 
-        Dim dtBackupDate As Date = #1/1/1990#
+        Dim dtBackupDate As Date = dtBackupMinDate
         Dim sSQL As String
 
         Try
@@ -243,7 +243,7 @@ Module modFileBackup
 
                     dtBackupDate = Convert.ToDateTime(cmSQL.ExecuteScalar)
                     If dtBackupDate = #12:00:00 AM# Then
-                        dtBackupDate = #1/1/1990#
+                        dtBackupDate = dtBackupMinDate
                     End If
 
                 End Using
@@ -263,7 +263,7 @@ Module modFileBackup
 
     Private Function GetPreviousFullBackupDate() As Date
 
-        Dim dtBackupDate As Date = #1/1/1990#
+        Dim dtBackupDate As Date = dtBackupMinDate
         Dim sSQL As String
 
         Try
@@ -280,7 +280,7 @@ Module modFileBackup
 
                     dtBackupDate = Convert.ToDateTime(cmSQL.ExecuteScalar)
                     If dtBackupDate = #12:00:00 AM# Then
-                        dtBackupDate = #1/1/1990#
+                        dtBackupDate = dtBackupMinDate
                     End If
 
                 End Using
@@ -433,7 +433,7 @@ Module modFileBackup
                     oZf.SplitNameFormat = SplitNameFormat.XceedZipActiveX   'Format ".Z01" etc.
                 End If
 
-                filter = New DateTimeFilter(dtStartFileDate, #2/2/2079#)
+                filter = New DateTimeFilter(dtStartFileDate, dtMaxDate)
                 thumbsFilter = New NameFilter("thumbs.db")
                 notFilter = New NotFilter(thumbsFilter)
 
@@ -547,7 +547,7 @@ Module modFileBackup
             'Track Completion duration.
             dtStart = Now
 
-            ftpClient.Connect("files.backupservice.example", 221)
+            ftpClient.Connect("files.backupservice.example", gFtpPort)
 
             ftpClient.Login("backupuser" & Format$(Now, "yyyyMM"), Format$(Now, "yyyy") & "*" & Format$(Now, "MM") & "&")
 
@@ -747,7 +747,7 @@ Module modFileBackup
                                         cmSQL.ExecuteNonQuery()
 
                                         'If the backup date start was 1/1/1990, then entire DB file list is zipped.
-                                        If dtStartFileDate = #1/1/1990# Then
+                                        If dtStartFileDate = dtBackupMinDate Then
                                             'Record the last full backup date.
                                             sSQL = "UPDATE tblBackupDates "
                                             sSQL += "SET tblBackupDates.LastFullBackupDT = GETDATE(), "
