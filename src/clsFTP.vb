@@ -41,8 +41,7 @@ Public Class clsFTP
             If ftpCertFileName <> "" And ftpCertPwd <> "" Then
                 res.ftpCertificate = New Certificate(ftpCertFileName, ftpCertPwd)
             ElseIf ftpCertRawData <> "" And ftpCertPwd <> "" Then
-                Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-                Dim bytes As Byte() = encoding.GetBytes(ftpCertRawData)
+                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(ftpCertRawData)
 
                 res.ftpCertificate = New Certificate(bytes, ftpCertPwd)
             Else

@@ -281,7 +281,7 @@ Module modDataBackup
         Dim hashBytes(15) As Byte
         Dim fsDataFile As FileStream = Nothing
         Dim fsEncDataFile As FileStream = Nothing
-        Dim sFileName As String
+        Dim sFileMask As String
         Dim sZipPath As String
         Dim sFile As String
 
@@ -303,14 +303,14 @@ Module modDataBackup
 
                 ' Separate out the path, zip file name and the multi-volume file mask
                 sZipPath = Path.GetDirectoryName(sZipPathFileName) & "\"
-                sFileName = Left(Path.GetFileName(sZipPathFileName), Len(Path.GetFileName(sZipPathFileName)) - 4) & ".z??"
+                sFileMask = Left(Path.GetFileName(sZipPathFileName), Len(Path.GetFileName(sZipPathFileName)) - 4) & ".z??"
 
                 'Get data for encryption key
                 sCSRegNum = IniSettingRead("v5", "CSRegNum", "cs5.ini")
 
                 If fenrobexNzLng(sCSRegNum, 0) > 0 Then
 
-                    Dim files = Directory.EnumerateFiles(sZipPath, sFileName).Select(Function(File) File)
+                    Dim files = Directory.EnumerateFiles(sZipPath, sFileMask)
                     Dim iLoopCounter As Long = 0
                     Dim lTotalFiles As Long = files.Count()
 
@@ -467,8 +467,7 @@ Module modDataBackup
                 _fenrobexGeneral.LogEntryAdd(vbTab & "Sending multi file backup.")
             Else
                 'Single volume file upload
-                Dim sTemp As String = "\" & Path.GetFileNameWithoutExtension(sFile) & ".cs5"
-                ftp.SendMultipleFiles(sTemp, False, False)
+                ftp.SendMultipleFiles("\" & Path.GetFileNameWithoutExtension(sFile) & ".cs5", False, False)
                 _fenrobexGeneral.LogEntryAdd(vbTab & "Sending single file backup.")
             End If
 
@@ -607,7 +606,7 @@ Module modDataBackup
 
             If sBackupPath <> "" Then
 
-                If Right(sBackupPath, "1") <> "\" Then
+                If Right(sBackupPath, 1) <> "\" Then
                     sBackupPath = sBackupPath & "\"
                     'Update the ini
                     IniSettingWrite("tb5", "BackupPath", sBackupPath, "cs5.ini")
@@ -866,17 +865,17 @@ Module modDataBackup
 
         Try
 
-            Dim sqlCmd As String
+            Dim sCmd As String
 
             Using sql As New SqlConnection(_fenrobexSQL.fenrobexSQLODBC("cs5"))
                 sql.Open()
 
-                sqlCmd = "SELECT dbo.fenrobexStripSpecChars(tblCust.LastName) as LastName "
-                sqlCmd = sqlCmd & "FROM tblCust "
-                sqlCmd = sqlCmd & "WHERE ((tblCust.CustId = @CustId))"
+                sCmd = "SELECT dbo.fenrobexStripSpecChars(tblCust.LastName) as LastName "
+                sCmd = sCmd & "FROM tblCust "
+                sCmd = sCmd & "WHERE ((tblCust.CustId = @CustId))"
 
                 'Create the select command
-                Using cmd As New SqlCommand(sqlCmd, sql)
+                Using cmd As New SqlCommand(sCmd, sql)
 
                     'Add values to parameters and fields in the SELECT statement
                     cmd.Parameters.AddWithValue("@CustId", 1)
@@ -910,26 +909,26 @@ Module modDataBackup
         ' Purpose   : Backup the database
         '--------------------------------------------------------------------------------------
 
-        Dim sqlDB As Smo.Backup = Nothing
+        Dim bdDatabase As Smo.Backup = Nothing
         Dim bDV As Smo.BackupDeviceItem = Nothing
 
         DBBackup = False
 
         Try
             'Set the SMO Backup object
-            sqlDB = New Smo.Backup
+            bdDatabase = New Smo.Backup
             _fenrobexGeneral.LogEntryAdd(vbTab & "Creating the database backup file.")
 
             'Set up the file location
             bDV = New Smo.BackupDeviceItem(BackupPathFileName, Smo.DeviceType.File)
 
             'Add the events from the calling routine
-            AddHandler sqlDB.Complete, CompleteHandler
-            AddHandler sqlDB.PercentComplete, ProgressHandler
-            AddHandler sqlDB.Information, InformationHandler
+            AddHandler bdDatabase.Complete, CompleteHandler
+            AddHandler bdDatabase.PercentComplete, ProgressHandler
+            AddHandler bdDatabase.Information, InformationHandler
 
             'Set up for a full database backup
-            With sqlDB
+            With bdDatabase
                 .Action = Smo.BackupActionType.Database
                 .BackupSetDescription = "Full backup of " & DBName
                 .BackupSetName = DBName & " Backup"
@@ -941,8 +940,8 @@ Module modDataBackup
             End With
 
             'Use the backup SMO object to backup the database
-            sqlDB.SqlBackup(SQLServer)
-            sqlDB.Devices.Remove(bDV)
+            bdDatabase.SqlBackup(SQLServer)
+            bdDatabase.Devices.Remove(bDV)
             _fenrobexGeneral.LogEntryAdd(vbTab & "Created the database backup file.")
 
             DBBackup = True
@@ -956,12 +955,12 @@ Module modDataBackup
 
         Finally
             'Remove all of the handlers
-            RemoveHandler sqlDB.Complete, CompleteHandler
-            RemoveHandler sqlDB.PercentComplete, ProgressHandler
-            RemoveHandler sqlDB.Information, InformationHandler
+            RemoveHandler bdDatabase.Complete, CompleteHandler
+            RemoveHandler bdDatabase.PercentComplete, ProgressHandler
+            RemoveHandler bdDatabase.Information, InformationHandler
 
             'Cleanup the variables
-            If sqlDB IsNot Nothing Then sqlDB = Nothing
+            If bdDatabase IsNot Nothing Then bdDatabase = Nothing
             If bDV IsNot Nothing Then bDV = Nothing
 
         End Try
@@ -1073,19 +1072,19 @@ Module modDataBackup
 
         Try
 
-            Dim sqlCmd As String
+            Dim sCmd As String
             Dim lResult As Long
 
             Using sql As New SqlConnection(_fenrobexSQL.fenrobexSQLODBC("cs5"))
                 sql.Open()
 
-                sqlCmd = "SELECT TOP 1 DATEDIFF(S, msdb.dbo.backupset.backup_start_date, msdb.dbo.backupset.backup_finish_date) as Duration "
-                sqlCmd += "FROM msdb.dbo.backupset "
-                sqlCmd += "WHERE ((msdb.dbo.backupset.database_name = @DBName) "
-                sqlCmd += "AND (msdb.dbo.backupset.Type = 'D')) "
-                sqlCmd += "ORDER BY msdb.dbo.backupset.backup_finish_date DESC"
+                sCmd = "SELECT TOP 1 DATEDIFF(S, msdb.dbo.backupset.backup_start_date, msdb.dbo.backupset.backup_finish_date) as Duration "
+                sCmd += "FROM msdb.dbo.backupset "
+                sCmd += "WHERE ((msdb.dbo.backupset.database_name = @DBName) "
+                sCmd += "AND (msdb.dbo.backupset.Type = 'D')) "
+                sCmd += "ORDER BY msdb.dbo.backupset.backup_finish_date DESC"
 
-                Using cmd As New SqlCommand(sqlCmd, sql)
+                Using cmd As New SqlCommand(sCmd, sql)
 
                     cmd.Parameters.Add("@DBName", SqlDbType.VarChar, 255).Value = sDBName
 
@@ -1263,7 +1262,7 @@ Module modDataBackup
 
     End Function
 
-    Public Function LogBackupUpdate(ByVal gBackupLogId As Long, ByVal sFieldName As String, ByVal sValue As String) As Boolean
+    Public Function LogBackupUpdate(ByVal lBackupLogId As Long, ByVal sFieldName As String, ByVal sValue As String) As Boolean
 
         'Routine to reset the backup log record and then update the 
         'last entered field.
@@ -1290,7 +1289,7 @@ Module modDataBackup
                     sqlCmd.CommandText = sBackupLogUpdate
 
                     ' Add the parameters
-                    sqlCmd.Parameters.AddWithValue("@BackupLogId", gBackupLogId)
+                    sqlCmd.Parameters.AddWithValue("@BackupLogId", lBackupLogId)
                     sqlCmd.Parameters.AddWithValue("@value", sValue)
 
                     ' Run the write command 
@@ -2144,7 +2143,7 @@ Module modDataBackup
 
     Public Function LoggedInEmailNotify() As Boolean
 
-        Dim gLogFileName As String = ""
+        Dim sLogFileName As String = ""
         Dim BackupIssuesEmailAddrFrom As String = ""
         Dim LoggedInEmailAddrTo As String = ""
         Dim LoggedInEmailAddrCC As String = ""
@@ -2178,12 +2177,12 @@ Module modDataBackup
             Return True
 
         Catch ex As Exception
-            _fenrobexGeneral.LogEntryAdd("An error occurred reading file " & gLogFileName, ex)
+            _fenrobexGeneral.LogEntryAdd("An error occurred reading file " & sLogFileName, ex)
             Return False
         End Try
     End Function
 
-    Public Function BackupFailureEmailNotify(ByVal gLogFileName As String) As Boolean
+    Public Function BackupFailureEmailNotify(ByVal sLogFileName As String) As Boolean
 
         '--------------------------------------------------------------------------------------
         ' Procedure : BackupFailureEmailNotify
@@ -2243,7 +2242,7 @@ Module modDataBackup
                 BackupIssuesEmailAddrFrom = My.Settings("BackupIssuesEmailAddrFrom")
 
                 ' Send email
-                EmailSend(sCSRegEmail, strSubject, strBody, BackupIssuesEmailAddrFrom, strTo, "", gLogFileName)
+                EmailSend(sCSRegEmail, strSubject, strBody, BackupIssuesEmailAddrFrom, strTo, "", sLogFileName)
 
             Else
                 _fenrobexGeneral.LogEntryAdd("SyneTecUserCheck.txt file is missing")

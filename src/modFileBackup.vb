@@ -390,7 +390,7 @@ Module modFileBackup
         Dim oZf As ZipArchive = Nothing                 'The zip file object.
         Dim oDF As DiskFolder = Nothing                 'A folder in the file system to be broken out.
         Dim zipSubFolder As ZippedFolder = Nothing
-        Dim fSrc As DiskFile = Nothing
+        Dim fZipFile As DiskFile = Nothing
         Dim filter As Filter = Nothing
         Dim notFilter As Filter = Nothing
         Dim thumbsFilter As Filter = Nothing
@@ -411,15 +411,15 @@ Module modFileBackup
 
             sRegNum = IniSettingRead("v5", "CSRegNum", "cs5.ini")
 
-            fSrc = New DiskFile(sZipPathFileName)
-            If fSrc.Exists = False Then fSrc.Create()
+            fZipFile = New DiskFile(sZipPathFileName)
+            If fZipFile.Exists = False Then fZipFile.Create()
 
-            If fSrc.Exists Then
+            If fZipFile.Exists Then
 
                 '********************************
                 ' NOTE: Only a disk file is a valid parameter for the ZipArchive object.
                 '--------------------------------
-                oZf = New ZipArchive(fSrc)
+                oZf = New ZipArchive(fZipFile)
                 '********************************
 
                 oZf.DefaultCompressionMethod = Xceed.Compression.CompressionMethod.Deflated
@@ -507,7 +507,7 @@ Module modFileBackup
             ZipDataFolders = False
         Finally
             'Release objects.
-            If fSrc IsNot Nothing Then fSrc = Nothing
+            If fZipFile IsNot Nothing Then fZipFile = Nothing
             If oZf IsNot Nothing Then oZf = Nothing
             If oDF IsNot Nothing Then oDF = Nothing
             If zipSubFolder IsNot Nothing Then zipSubFolder = Nothing
@@ -815,7 +815,7 @@ Module modFileBackup
     Function FileBackupRemove() As Boolean
 
         Dim sSQL As String
-        Dim sBackupDrive As String
+        Dim sBackupPath As String
         Dim bDeleted As Boolean = False
 
         FileBackupRemove = False
@@ -824,7 +824,7 @@ Module modFileBackup
 
             LogEntryAdd("Removing old file backups.")
 
-            sBackupDrive = GetBackupPath()
+            sBackupPath = GetBackupPath()
 
             'Get the number of backup files to keep locally for the specified daily, weekly,
             'monthly and quarterly schedules.
@@ -855,12 +855,12 @@ Module modFileBackup
                                     Using drSQL1 As SqlDataReader = cmSQL1.ExecuteReader
                                         While drSQL1.Read
 
-                                            If File.Exists(sBackupDrive & drSQL1.GetString(0)) Then
-                                                File.Delete(sBackupDrive & drSQL1.GetString(0))
+                                            If File.Exists(sBackupPath & drSQL1.GetString(0)) Then
+                                                File.Delete(sBackupPath & drSQL1.GetString(0))
                                                 bDeleted = True
-                                                LogEntryAdd("Deleted [" & sBackupDrive & drSQL1.GetString(0) & "]")
+                                                LogEntryAdd("Deleted [" & sBackupPath & drSQL1.GetString(0) & "]")
                                             Else
-                                                LogEntryAdd("The file [" & sBackupDrive & drSQL1.GetString(0) & "] could not be found to delete.")
+                                                LogEntryAdd("The file [" & sBackupPath & drSQL1.GetString(0) & "] could not be found to delete.")
                                             End If
 
                                         End While
