@@ -62,7 +62,7 @@ Friend Module SchdTask
             ' TASK_CREATE_OR_UPDATE replaces any task of the same name, so calling this again just
             ' changes the time or the account. The name must match the one used by
             ' DeleteNightlyBackupTask, GetNightlyBackupTaskTime and CheckForSchdTask.
-            Dim newTask As TaskScheduler.IRegisteredTask = rootFolder.RegisterTaskDefinition("CS5NightlyBackup", task, CInt(TaskScheduler._TASK_CREATION.TASK_CREATE_OR_UPDATE), sUserId, sUserPwd, TaskScheduler._TASK_LOGON_TYPE.TASK_LOGON_PASSWORD, "")
+            rootFolder.RegisterTaskDefinition("CS5NightlyBackup", task, CInt(TaskScheduler._TASK_CREATION.TASK_CREATE_OR_UPDATE), sUserId, sUserPwd, TaskScheduler._TASK_LOGON_TYPE.TASK_LOGON_PASSWORD, "")
             CreateNightlyBackupTask = True
             LogEntryAdd("Scheduled backup task updated.")
 
@@ -186,10 +186,10 @@ Friend Module SchdTask
         Dim messageFlags As Integer = FORMAT_MESSAGE_FROM_SYSTEM Or FORMAT_MESSAGE_IGNORE_INSERTS
 
         Dim retNumCharsWithoutTerminatingNullChar As Integer
-        Dim lpBuffer As IntPtr = IntPtr.Zero
+        Dim lpSource As IntPtr = IntPtr.Zero
         Dim Args As IntPtr = IntPtr.Zero
 
-        retNumCharsWithoutTerminatingNullChar = NativeMethods.FormatMessage(messageFlags, lpBuffer, errorCode, 0, messageDescription, nMaxLen, Args)
+        retNumCharsWithoutTerminatingNullChar = NativeMethods.FormatMessage(messageFlags, lpSource, errorCode, 0, messageDescription, nMaxLen, Args)
         If (retNumCharsWithoutTerminatingNullChar = 0) Then
             Throw New Exception("Failed to format message for error code " & errorCode.ToString() & ". ")
         End If
@@ -216,8 +216,8 @@ Friend Module SchdTask
             ' The list file is written next to the executable, so that folder must be writable.
             Dim sListFile As String = My.Application.Info.DirectoryPath & "\SchdTaskList.txt"
 
-            Dim needBackupTask As Boolean
-            needBackupTask = False
+            Dim bTaskFound As Boolean
+            bTaskFound = False
 
             'Hide the task buttons, only show if they are needed
             frmToolbox.cmdTaskCreate.Visible = False
@@ -243,15 +243,15 @@ Friend Module SchdTask
                         If sRecord IsNot Nothing AndAlso sRecord <> "" AndAlso InStr(1, sRecord, "CS5NightlyBackup") > 0 Then
                             ' Set when the task is found. Any CSV line that contains the name
                             ' matches, including tasks whose longer names contain it.
-                            needBackupTask = True
+                            bTaskFound = True
                             Exit While
                         End If
 
                     End While
                 End Using
 
-                'If a needed backup task was not found, show the CreateTask button
-                If needBackupTask Then
+                'If the backup task was found, show the DeleteTask button, else the CreateTask button
+                If bTaskFound Then
                     frmToolbox.cmdTaskCreate.Visible = False
                     frmToolbox.cmdTaskDelete.Visible = True
                 Else
@@ -355,7 +355,7 @@ Friend Module SchdTask
 
             ' Same registration as CreateNightlyBackupTask, but the task runs as the SYSTEM
             ' service account, so no password is passed or stored.
-            Dim newTask As TaskScheduler.IRegisteredTask = rootFolder.RegisterTaskDefinition("CS5NightlyBackup", task, CInt(TaskScheduler._TASK_CREATION.TASK_CREATE_OR_UPDATE), "SYSTEM", vbNullString, TaskScheduler._TASK_LOGON_TYPE.TASK_LOGON_SERVICE_ACCOUNT, "")
+            rootFolder.RegisterTaskDefinition("CS5NightlyBackup", task, CInt(TaskScheduler._TASK_CREATION.TASK_CREATE_OR_UPDATE), "SYSTEM", vbNullString, TaskScheduler._TASK_LOGON_TYPE.TASK_LOGON_SERVICE_ACCOUNT, "")
 
             WinSchdTaskAdd = True
             LogEntryAdd("Scheduled backup task updated.")

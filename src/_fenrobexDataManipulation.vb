@@ -76,7 +76,7 @@ Module _fenrobexDataManipulation
 		Else
 			sngTemp = CSng(varValue)
 		End If
-		If sngTemp = CSng(0) Then
+		If sngTemp = 0 Then
 			sngTemp = 1
 		End If
 		Return sngTemp
@@ -136,7 +136,6 @@ Module _fenrobexDataManipulation
 	''' </summary>
 	Public Function fenrobexStripSpecChars(ByVal TheVal As String) As String
 		Try
-			Dim TheStrippedVal As String = Space(1)
 			Dim TestVal As String = TheVal
 			Dim CurVal As String
 			Dim CurPos As Integer

@@ -5,7 +5,6 @@ Module _fenrobexError
 	''' solution are joined with "@". The caller's title is always replaced by "Toolbox".
 	''' </summary>
 	Public Function fenrobexErr(ErrNum As Long, ErrDesc As String, Optional ErrProperties As Long = CInt(MsgBoxStyle.OkOnly) + CInt(MsgBoxStyle.Critical), Optional ErrTitle As String = "", Optional ErrSolution As String = "") As Boolean
-		Dim bTemp As Boolean = True
 		Try
 			ErrDesc = Trim(CStr(ErrNum)) + " -> " + ErrDesc
 			If ErrSolution <> "" Then
@@ -20,7 +19,7 @@ Module _fenrobexError
 			Throw
 		End Try
 		' Returns True whenever the message step does not throw.
-		Return bTemp
+		Return True
 	End Function
 
 End Module

@@ -19,8 +19,8 @@ Module _fenrobexGeneral
 	End Function
 
 #Region " RUN_TIME MODE PROCEDURES "
-	Public Function fenrobexBusy(Optional bTrue As Boolean = True, Optional bEcho As Boolean = False) As Boolean
-		If bTrue Then
+	Public Function fenrobexBusy(Optional bBusy As Boolean = True, Optional bEcho As Boolean = False) As Boolean
+		If bBusy Then
 			Cursor.Current = Cursors.WaitCursor
 		Else
 			Cursor.Current = Cursors.Default

@@ -89,28 +89,28 @@ Partial Module modINI
         LogEntryAdd("Starting cs5.ini file check.")
         Try
             Dim sHoldString1 As String = ""
-            Dim sHoldString2 As String = ""
+            Dim sSQLServerMachine As String = ""
 
             If IO.File.Exists(My.Application.Info.DirectoryPath & "\cs5.ini") Then
                 LogEntryAdd(vbTab & "Config file [" & My.Application.Info.DirectoryPath & "\cs5.ini] found")
 
                 'SQL Server Machine Name
                 'This is the name of the machine set in the ini file - NOT NECESSARILY this machines name.
-                sHoldString2 = modINI.IniSettingRead("v5", "SQLServerMachine")
-                If String.IsNullOrWhiteSpace(sHoldString2) Then
+                sSQLServerMachine = modINI.IniSettingRead("v5", "SQLServerMachine")
+                If String.IsNullOrWhiteSpace(sSQLServerMachine) Then
                     sHoldString1 &= ", SQLServerMachine"
                     LogEntryAdd(vbTab & "Warning: The config file is missing the SQLServerMachine entry.")
                 Else
-                    LogEntryAdd(vbTab & "v5 -> SQLServerMachine [" & sHoldString2 & "] found.")
+                    LogEntryAdd(vbTab & "v5 -> SQLServerMachine [" & sSQLServerMachine & "] found.")
 
                     'SQL Server Machine Name
                     '1.	Is this machine the cs5 server - if not complain - this utility must be run from the server machine (i.e. make sure the sqlservermachine variable matches a windows environment variable 'COMPUTERNAME') otherwise complain
                     '2.	check the other registration key values
-                    If sHoldString2.ToUpper = My.Computer.Name.ToUpper Then
-                        LogEntryAdd(vbTab & "v5 -> SQLServerMachine [" & sHoldString2 & "] matches the current machine name, this machine can back up.")
+                    If sSQLServerMachine.ToUpper = My.Computer.Name.ToUpper Then
+                        LogEntryAdd(vbTab & "v5 -> SQLServerMachine [" & sSQLServerMachine & "] matches the current machine name, this machine can back up.")
                     Else
-                        fenrobexMsgBox("The machine name in the config file [" & sHoldString2 & "] does not match this machine's name [" & My.Computer.Name & "]", vbExclamation, "")
-                        LogEntryAdd(vbTab & "Warning: The machine name in the config file [" & sHoldString2 & "] does not match this machine's name [" & My.Computer.Name & "]")
+                        fenrobexMsgBox("The machine name in the config file [" & sSQLServerMachine & "] does not match this machine's name [" & My.Computer.Name & "]", vbExclamation, "")
+                        LogEntryAdd(vbTab & "Warning: The machine name in the config file [" & sSQLServerMachine & "] does not match this machine's name [" & My.Computer.Name & "]")
                         sHoldString1 &= ", SQLServerMachine"
                     End If
 
@@ -163,7 +163,7 @@ Partial Module modINI
 
 
                     If String.IsNullOrWhiteSpace(modINI.IniSettingRead("v5", "CommandTimeout")) Then
-                        modINI.IniSettingWrite("v5", "CommandTimeout", CStr(600))
+                        modINI.IniSettingWrite("v5", "CommandTimeout", "600")
                         gCommandTimeout = 600
                         LogEntryAdd(vbTab & "Added and set config setting 'CommandTimeout' = [600]")
                     Else

@@ -30,7 +30,7 @@ Partial Module modINI
         ' Purpose   : Getting a list of the section names within the INI file
         '---------------------------------------------------------------------------------------
 
-        Dim x As Integer
+        Dim iLen As Integer
         Dim sNames() As String
         Dim strBuffer As String
         Const constNameBufferSize As Integer = 1000
@@ -39,12 +39,12 @@ Partial Module modINI
 
         ' Use this to get a list of sections in the ini file.  Can be anywhere, especially used for
         ' help dropdowns and forms
-        x = GetPrivateProfileSectionNames(strBuffer, constNameBufferSize, "cs5.ini")
-        ' x is the number of characters copied; the names end in a null each.
-        sNames = Strings.Split(Strings.Left(strBuffer, x).TrimEnd(Chr(0)), Chr(0), -1)
+        iLen = GetPrivateProfileSectionNames(strBuffer, constNameBufferSize, "cs5.ini")
+        ' iLen is the number of characters copied; the names end in a null each.
+        sNames = Strings.Split(Strings.Left(strBuffer, iLen).TrimEnd(Chr(0)), Chr(0), -1)
 
         ' Return the last section in the list
-        sSectionNames = sNames(sNames.Length - 1).ToString
+        sSectionNames = sNames(sNames.Length - 1)
 
         Exit Function
 

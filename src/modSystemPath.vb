@@ -276,7 +276,7 @@ Module modSystemPath
     ''' missing folder, or a user with no row, returns False.
     ''' </summary>
     Public Function LastDocOpenedPathSave(ByVal UserId As Long, ByVal PathName As String) As Boolean
-        Dim cResult As Boolean = False
+        Dim bResult As Boolean = False
         Try
             If (PathName & "") <> "" Then
                 ' The backslash is added before storing, so saved values have the same form that
@@ -294,17 +294,17 @@ Module modSystemPath
                             cmd.Parameters.Add("@PathName", SqlDbType.VarChar, 255).Value = PathName
                             cmd.Parameters.Add("UserId", SqlDbType.Int).Value = UserId
                             ' True only when the UPDATE touched at least one row.
-                            cResult = (cmd.ExecuteNonQuery <> 0)
+                            bResult = (cmd.ExecuteNonQuery <> 0)
                         End Using
                     End Using
                 End If
             Else
-                cResult = True
+                bResult = True
             End If
         Catch ex As Exception
-            cResult = False : fenrobexErr(0, ex.Message, , , ) : LogEntryAdd("An error occurred saving the last opened path.", ex)
+            bResult = False : fenrobexErr(0, ex.Message, , , ) : LogEntryAdd("An error occurred saving the last opened path.", ex)
         End Try
-        Return cResult
+        Return bResult
     End Function
 #End Region
 
