@@ -21,7 +21,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         Dim read = New Xml.XmlNodeReader(xDom)
@@ -46,7 +46,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         Dim read = New Xml.XmlNodeReader(xDom)
@@ -68,7 +68,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         Dim read = New Xml.XmlNodeReader(xDom)
@@ -92,7 +92,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/RegLog?RegId=" & str_RegId & "&MachineName=" & Uri.EscapeDataString(str_MachineName) & "&ProcessType=" & str_ProcessType & "&VersionNum=" & str_VersionNum & "&MachineUserName=" & Uri.EscapeDataString(str_MachineUserName) & "&CSUserName=" & Uri.EscapeDataString(str_CSUserName) & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -110,7 +110,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/RegLogByUser?RegEmailAddr=" & str_RegEmailAddr & "&RegLoginPWD=" & str_RegLoginPWD & "&MachineName=" & Uri.EscapeDataString(str_MachineName) & "&ProcessType=" & str_ProcessType & "&VersionNum=" & str_VersionNum & "&MachineUserName=" & Uri.EscapeDataString(str_MachineUserName) & "&CSUserName=" & Uri.EscapeDataString(str_CSUserName) & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -128,7 +128,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/RegComp?RegId=" & str_RegId & "&MachineName=" & str_MachineName & "&LastLoginDT=" & str_LastLoginDT & "&LocalAppFolder=" & str_LocalAppFolder & "&SharedFolderPath=" & str_SharedFolderPath & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -144,7 +144,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         Dim read = New Xml.XmlNodeReader(xDom)
@@ -168,7 +168,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/MsgRead?MessageId=" & str_MessageId & "&ReadCompName=" & str_ReadCompName & "&ReadUserName=" & str_ReadUserName & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -183,7 +183,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/genKeys?RegId=" & str_RegId & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -202,7 +202,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         
@@ -245,7 +245,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         Dim read = New Xml.XmlNodeReader(xDom)
@@ -266,7 +266,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/HotFixRead?HotFixId=" & CStr(lng_HotFixId) & "&RanMachineName=" & Uri.EscapeDataString(str_RanMachineName) & "&RanUserName=" & Uri.EscapeDataString(str_RanUserName) & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -281,7 +281,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/HotFixReadv2?HotFixId=" & CStr(lng_HotFixId) & "&RanMachineName=" & Uri.EscapeDataString(str_RanMachineName) & "&RanUserName=" & Uri.EscapeDataString(str_RanUserName) & "&HotFixErrDesc=" & Uri.EscapeDataString(Replace(str_HotFixErrDesc, "'", ""))
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else
@@ -300,7 +300,7 @@ Public Class clsws_wsSupport
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
         objhttp.setRequestHeader("Accept", "application/xml; charset=utf-8")
-        objhttp.sEnd()
+        objhttp.Send()
         Dim xDom As Object = New Xml.XmlDocument
         Call xDom.LoadXml(objhttp.responseText)
         Dim read = New Xml.XmlNodeReader(xDom)
@@ -324,7 +324,7 @@ Public Class clsws_wsSupport
         Dim strFullURL As String = strURL & "api/Project/RegMsgRead?MsgId=" & CStr(lng_MsgId) & "&MsgRcvdMachineName=" & str_MsgRcvdMachineName & ""
         Dim objhttp = CreateObject("MSXML2.XMLHTTP")
         Call objhttp.Open("GET", strFullURL, False)
-        objhttp.sEnd()
+        objhttp.Send()
         If objhttp.Status = 200 Then
             Return objhttp.responseText
         Else

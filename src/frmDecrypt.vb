@@ -74,11 +74,11 @@ Public Class frmDecrypt
                 If File.Exists(sPathFileNameToDecrypt) Then
                     If Path.GetExtension(sPathFileNameToDecrypt) = ".cs5" Then
                         ' Decrypting a database backup.
-                        Dim sPathFileNameOfDecryptedZip As String = DecryptData(sPathFileNameToDecrypt)
-                        If File.Exists(sPathFileNameOfDecryptedZip) Then
+                        Dim sPathFileNameOfDecryptedBackup As String = DecryptData(sPathFileNameToDecrypt)
+                        If File.Exists(sPathFileNameOfDecryptedBackup) Then
                             ' This will be decrypted to the same path of the zip file selected.
                             fenrobexMsgBox("Database Backup File successfully decrypted to [" _
-                                               & sPathFileNameOfDecryptedZip & "].", vbOKOnly + vbExclamation, "")
+                                               & sPathFileNameOfDecryptedBackup & "].", vbOKOnly + vbExclamation, "")
                             lblProgress.Visible = False
                             pbrDecrypt.Visible = False
                             cmdDecrypt.Enabled = True
@@ -141,7 +141,7 @@ Public Class frmDecrypt
         End If
     End Sub
 
-    Sub m_events_ByteProgression(ByVal sender As Object, ByVal e As Xceed.FileSystem.ByteProgressionEventArgs) Handles _ZipEvents.ByteProgression
+    Sub _ZipEvents_ByteProgression(ByVal sender As Object, ByVal e As Xceed.FileSystem.ByteProgressionEventArgs) Handles _ZipEvents.ByteProgression
         If Not (e.CurrentItem Is Nothing) And e.AllFilesBytes.Percent <= 100 Then
             pbrDecrypt.Value = e.AllFilesBytes.Percent
             lblProgress.Text = "Unzipping file " & e.CurrentItem.Name & " (" & e.AllFilesBytes.Percent & "%)"
@@ -173,7 +173,7 @@ Public Class frmDecrypt
     ''' Database backup files should be zipped, and include a password.
     ''' </summary>
     Private Function DecryptData(ByVal sPathFileNameToDecrypt As String) As String
-        Dim sPathFileNameOfDecryptedZip As String = ""
+        Dim sPathFileNameOfDecryptedBackup As String = ""
 
         If File.Exists(sPathFileNameToDecrypt) Then
             Try
@@ -183,7 +183,7 @@ Public Class frmDecrypt
                     'Unzip the database backup archive.
                     Dim sPathFileNameOfUnzippedFile As String = UnzipDataFile(sPathFileNameOfZipToUnzip, Path.GetDirectoryName(sPathFileNameToDecrypt) & "\", _ZipEvents)
                     If File.Exists(sPathFileNameOfUnzippedFile) Then
-                        sPathFileNameOfDecryptedZip = sPathFileNameOfUnzippedFile
+                        sPathFileNameOfDecryptedBackup = sPathFileNameOfUnzippedFile
                     End If
                 End If
             Catch ex As Exception
@@ -191,7 +191,7 @@ Public Class frmDecrypt
                 LogEntryAdd("An error occurred decrypting the database backup.", ex)
             End Try
         End If
-        Return sPathFileNameOfDecryptedZip
+        Return sPathFileNameOfDecryptedBackup
     End Function
 
     ''' <summary>
@@ -226,7 +226,7 @@ Public Class frmDecrypt
         Dim bufferlength As Long
         Dim buffer(4096) As Byte
         Dim bytesRead As Integer
-        Dim byteIV(15) As Byte   ' 128 bit key.
+        Dim byteKey(15) As Byte   ' 128 bit key.
         Dim sSaltAndPathFileName As String
         Dim sPath As String
         Dim fsInput As FileStream = Nothing
@@ -265,9 +265,9 @@ Public Class frmDecrypt
                                     sSaltAndPathFileName = Trim(regNum) & "seed||" & Path.GetFileName(sEncPathFileName)
                                     Using sha As SHA256 = SHA256.Create()
                                         sha.ComputeHash(Encoding.Default.GetBytes(sSaltAndPathFileName))
-                                        Array.Copy(sha.Hash, 0, byteIV, 0, 16)
+                                        Array.Copy(sha.Hash, 0, byteKey, 0, 16)
                                     End Using
-                                    alg.Key = byteIV
+                                    alg.Key = byteKey
                                     alg.IV = New Byte(alg.BlockSize / 8 - 1) {}
                                     encStream = New CryptoStream(fsOutput, alg.CreateDecryptor(), CryptoStreamMode.Write)
 
@@ -339,9 +339,8 @@ Public Class frmDecrypt
         'unzips the database backup file from the archive
         Dim fSysDestFolder As Xceed.FileSystem.DiskFolder = Nothing
         Dim sPathFileNameOfUnzippedFile As String
-        Dim fileSystemEventHandler As Object = Nothing
         Dim sPW As String
-        Dim bLocationOK As Boolean = False
+        Dim bIsBackupUnzipped As Boolean = False
 
         Licenser.LicenseKey = "XXXXX-XXXXX-XXXXX-XXXX"
 
@@ -371,10 +370,10 @@ Public Class frmDecrypt
                         zipFromDisk.BeginUpdate()
                         ' Copy everything from the archive to the destination folder.
                         zipFromDisk.CopyItemsTo(updateProgress, _
-                                         fileSystemEventHandler, _
+                                         Nothing, _
                                          fSysDestFolder, True, True, Nothing)
                         zipFromDisk.EndUpdate()
-                        bLocationOK = True
+                        bIsBackupUnzipped = True
 
                         ' Return the sFilename of the extracted file.
                         Dim tempFiles() As Xceed.FileSystem.AbstractFile = zipFromDisk.GetFiles(False, "*.bak")
@@ -393,7 +392,7 @@ Public Class frmDecrypt
                         fSysDestFolder = Nothing
                     End Try
 
-                    If bLocationOK Then
+                    If bIsBackupUnzipped Then
                         LogEntryAdd("Removing temporary files.")
                         ' The unzip finished ok, so we can remove the temp zip archive files.
                         For Each f As String In Directory.EnumerateFiles(Path.GetDirectoryName(sZipPathFileName), System.IO.Path.GetFileNameWithoutExtension(sZipPathFileName) & ".z??")
