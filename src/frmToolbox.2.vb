@@ -87,8 +87,8 @@ Partial Public Class frmToolbox
     Private Sub TimerStart_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerStart.Tick
         Try
             ' The label shows the value before the decrement, and the backup starts on the tick
-            ' that finds 0. Starting from 5, the label shows 5 down to 0 and work begins on the
-            ' sixth tick.
+            ' that finds 0. Starting from 10, the label shows 10 down to 0 and work begins on the
+            ' eleventh tick.
             lblStart.Text = "Start in [" & lStartCountDown & "] s"
 
             '* Has the countdown expired?
@@ -261,7 +261,6 @@ Partial Public Class frmToolbox
         Dim dtDataBackupStart As Date                     '* Track how long the backup takes to run.
         Dim dtDataBackupEnd As Date
         Dim sDataBackupDuration As String
-        Dim fiBacFile As IO.FileInfo = Nothing
 
         ' The result stays False unless an upload succeeds or, with no upload selected, the backup
         ' file is found.
@@ -281,11 +280,11 @@ Partial Public Class frmToolbox
                 sqlConn.Open()
                 Using sqlComm As SqlCommand = sqlConn.CreateCommand()
                     sqlComm.CommandText = "SELECT SERVERPROPERTY('productversion')"
-                    LogEntryAdd("" & vbTab & "Product Version: " & sqlComm.ExecuteScalar())
+                    LogEntryAdd(vbTab & "Product Version: " & sqlComm.ExecuteScalar())
                     sqlComm.CommandText = "SELECT SERVERPROPERTY('productlevel')"
-                    LogEntryAdd("" & vbTab & "Product Level: " & sqlComm.ExecuteScalar())
+                    LogEntryAdd(vbTab & "Product Level: " & sqlComm.ExecuteScalar())
                     sqlComm.CommandText = "SELECT SERVERPROPERTY('edition')"
-                    LogEntryAdd("" & vbTab & "Edition: " & sqlComm.ExecuteScalar())
+                    LogEntryAdd(vbTab & "Edition: " & sqlComm.ExecuteScalar())
                 End Using
             End Using
             LogEntryAdd("")
@@ -513,10 +512,6 @@ Partial Public Class frmToolbox
             fenrobexErr(0, ex.Message, vbCritical)
             LogEntryAdd("An error occurred during the database backup.", ex)
         Finally
-            If Not fiBacFile Is Nothing Then
-                fiBacFile = Nothing
-            End If
-
             ' A cancel overrides any success set above, so the caller treats a cancelled run as
             ' failed.
             If bCancel Then

@@ -283,7 +283,7 @@ Partial Public Class frmToolbox
     Private Sub TimerClose_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerClose.Tick
         Try
             ' The label shows the count before it is decremented, and the form closes on the tick
-            ' where it is 0. Starting at 10, it shows 10 down to 0 and closes on the 11th tick.
+            ' where it is 0. Starting at 5, it shows 5 down to 0 and closes on the 6th tick.
             cmdCancel.Text = "&Close" & " [" & lCountDown & "]"
 
             If lCountDown = 0 Then
@@ -364,10 +364,9 @@ Partial Public Class frmToolbox
                             If File.Exists(sZippedFileName) Then
                                 LogBackupUpdate(gBackupLogId, "DataZipFileName", Path.GetFileName(sZippedFileName))
                                 oInfo = New FileInfo(sZippedFileName)
-                                ' The size is stored in megabytes. The byte count string is
-                                ' converted back to a number for the division, so 5,242,880 bytes
-                                ' gives 5 and 1,572,864 gives 1.5.
-                                LogBackupUpdate(gBackupLogId, "DataZipFileSize", (oInfo.Length.ToString / 1024 / 1024).ToString)
+                                ' The size is stored in megabytes, so 5,242,880 bytes gives 5 and
+                                ' 1,572,864 gives 1.5.
+                                LogBackupUpdate(gBackupLogId, "DataZipFileSize", (oInfo.Length / 1024 / 1024).ToString)
 
                                 _fenrobexGeneral.LogEntryAdd(vbTab & "First pass file compression and encryption completed to [" & sZippedFileName & "]")
                                 ' A file name is returned only after the copy to the document root

@@ -37,13 +37,13 @@ Partial Public Class frmToolbox
     ''' <summary>
     ''' Controls the state of the options screen for backing up the files.
     ''' </summary>
-    ''' <param name="fsProcessing"></param>
+    ''' <param name="fsState"></param>
     ''' <returns>Boolean</returns>
-    Private Function SetFormState(ByVal fsProcessing As FormState) As Boolean
+    Private Function SetFormState(ByVal fsState As FormState) As Boolean
 
         Try
 
-            If fsProcessing = FormState.fsProcessing Then
+            If fsState = FormState.fsProcessing Then
                 grpBackupType.Enabled = False
                 pnlData.Enabled = False
                 pnlFile.Enabled = False
@@ -51,7 +51,7 @@ Partial Public Class frmToolbox
                 lblStart.Text = ""
                 cmdCancel.Text = "&Cancel"
 
-            ElseIf fsProcessing = FormState.fsIdle Then
+            ElseIf fsState = FormState.fsIdle Then
                 grpBackupType.Enabled = True
                 pnlData.Enabled = True
                 pnlFile.Enabled = True
@@ -60,7 +60,7 @@ Partial Public Class frmToolbox
                 cmdCancel.Text = "&Start"
                 cmdCancel.Focus()
 
-            ElseIf fsProcessing = FormState.fsCompleted Then
+            ElseIf fsState = FormState.fsCompleted Then
                 grpBackupType.Enabled = True
                 pnlData.Enabled = True
                 pnlFile.Enabled = True
@@ -69,14 +69,14 @@ Partial Public Class frmToolbox
                 cmdCancel.Text = "&Close"
                 cmdCancel.Focus()
 
-            ElseIf fsProcessing = FormState.fsCancelling Then
+            ElseIf fsState = FormState.fsCancelling Then
                 lblStatus.Text = "Cancelling operation, please wait..."
                 grpBackupType.Enabled = False
                 pnlData.Enabled = False
                 pnlFile.Enabled = False
                 lblStart.Text = ""
 
-            ElseIf fsProcessing = FormState.fsStarting Then
+            ElseIf fsState = FormState.fsStarting Then
                 grpBackupType.Enabled = False
                 pnlData.Enabled = False
                 pnlFile.Enabled = False
@@ -299,14 +299,14 @@ Partial Public Class frmToolbox
 
     Private Sub lblVersion_Click(sender As Object, e As EventArgs) Handles lblVersion.Click
 
-        Const clsProcess As String = "Taskschd.msc"
+        Const sTaskSchdFile As String = "Taskschd.msc"
         Dim schedule As New Process
 
         Try
 
             ' The .msc file is opened through its shell file association. Disposing the Process
             ' object releases only the handle and leaves the console open.
-            schedule.StartInfo.FileName = clsProcess
+            schedule.StartInfo.FileName = sTaskSchdFile
             schedule.Start()
 
         Catch ex As Exception
@@ -538,8 +538,8 @@ Partial Public Class frmToolbox
         Catch exFNF As FileNotFoundException
             _fenrobexGeneral.LogEntryAdd("The header image file could not be found.", exFNF)
 
-        Catch exFNF As DirectoryNotFoundException
-            _fenrobexGeneral.LogEntryAdd("The header image directory could not be found.", exFNF)
+        Catch exDNF As DirectoryNotFoundException
+            _fenrobexGeneral.LogEntryAdd("The header image directory could not be found.", exDNF)
 
         Catch ex As Exception
             _fenrobexGeneral.LogEntryAdd("The header image file could not be loaded.", ex)
@@ -659,7 +659,7 @@ Partial Public Class frmToolbox
             ' The Refresh calls repaint at once, so progress shows while zipping keeps the UI
             ' thread busy.
             lblStatus.Refresh()
-            pbrStatus.Value = CInt(e.AllFilesBytes.Percent)
+            pbrStatus.Value = e.AllFilesBytes.Percent
 
             pbrStatus.Refresh()
         End If
@@ -728,8 +728,7 @@ Partial Public Class frmToolbox
             If bLoaded Then
                 ' CStr reads the bound BackupIntervalTypeCode value, not the text shown in the
                 ' list.
-                Dim sSelectedInterval As String = CStr(cmbLocalFileBackupInterval.SelectedValue)
-                dbBackupConfig.FileLocalIntervalType = sSelectedInterval
+                dbBackupConfig.FileLocalIntervalType = CStr(cmbLocalFileBackupInterval.SelectedValue)
             End If
 
 
@@ -747,8 +746,7 @@ Partial Public Class frmToolbox
         Try
 
             If bLoaded Then
-                Dim sSelectedInterval As String = CStr(cmbOnlineFileBackupInterval.SelectedValue)
-                dbBackupConfig.FileOnlineIntervalType = sSelectedInterval
+                dbBackupConfig.FileOnlineIntervalType = CStr(cmbOnlineFileBackupInterval.SelectedValue)
             End If
 
         Catch ex As Exception
