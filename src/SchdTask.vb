@@ -177,7 +177,6 @@ Friend Module SchdTask
     End Function
 
     Public Function GetErrorMessage(ByVal errorCode As Integer) As String
-        Dim FORMAT_MESSAGE_ALLOCATE_BUFFER As Integer = &H100
         Dim FORMAT_MESSAGE_IGNORE_INSERTS As Integer = &H200
         Dim FORMAT_MESSAGE_FROM_SYSTEM As Integer = &H1000
 

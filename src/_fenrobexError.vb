@@ -4,7 +4,7 @@ Module _fenrobexError
 	''' The text shown is "ErrNum -&gt; ErrDesc". When a solution is given, the title, text and
 	''' solution are joined with "@". The caller's title is always replaced by "Toolbox".
 	''' </summary>
-	Public Function fenrobexErr(ErrNum As Long, ErrDesc As String, Optional ErrProperties As Long = CInt(MsgBoxStyle.OkOnly) + CInt(MsgBoxStyle.Critical), Optional ErrTitle As String = "", Optional ErrSolution As String = "") As Boolean
+	Public Function fenrobexErr(ErrNum As Long, ErrDesc As String, Optional ErrProperties As Long = MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, Optional ErrTitle As String = "", Optional ErrSolution As String = "") As Boolean
 		Try
 			ErrDesc = Trim(CStr(ErrNum)) + " -> " + ErrDesc
 			If ErrSolution <> "" Then

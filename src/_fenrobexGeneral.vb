@@ -5,8 +5,8 @@ Module _fenrobexGeneral
 	''' <summary>
 	''' Returns Cancel without showing anything when bInteractive is off.
 	''' </summary>
-	Public Function fenrobexMsgBox(sMsg As String, Optional lImgCmd As Long = CLng(MsgBoxStyle.OkOnly), Optional sTitle As String = "") As Long
-		Dim lRetVal As Long = CLng(MsgBoxResult.Cancel)
+	Public Function fenrobexMsgBox(sMsg As String, Optional lImgCmd As Long = MsgBoxStyle.OkOnly, Optional sTitle As String = "") As Long
+		Dim lRetVal As Long = MsgBoxResult.Cancel
 		'***Check for missing title***
 		If sTitle = "" Then
 			sTitle = Application.ProductName

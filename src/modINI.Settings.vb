@@ -148,7 +148,7 @@ Partial Module modINI
                     Else
                         LogEntryAdd(vbTab & "v5 -> SQLServerDBName found.")
                     End If
-                    If modINI.IniSettingRead("v5", "SQLServerDBName").ToLower <> "cs5".ToLower Then
+                    If modINI.IniSettingRead("v5", "SQLServerDBName").ToLower <> "cs5" Then
                         LogEntryAdd(vbTab & "Warning: The config setting 'SQLServerDBName' is not [cs5] which is expected, this may cause you problems.")
                     End If
                     If String.IsNullOrWhiteSpace(modINI.IniSettingRead("v5", "SQLServerInstance")) Then
@@ -157,7 +157,7 @@ Partial Module modINI
                     Else
                         LogEntryAdd(vbTab & "v5 -> SQLServerInstance found.")
                     End If
-                    If modINI.IniSettingRead("v5", "SQLServerInstance").ToLower <> "cs5express".ToLower Then
+                    If modINI.IniSettingRead("v5", "SQLServerInstance").ToLower <> "cs5express" Then
                         LogEntryAdd(vbTab & "Warning: The config setting 'SQLServerInstance' is not [cs5express] which is expected, this may cause you problems.")
                     End If
 
