@@ -10,10 +10,12 @@ Public Class ToolboxTests
         Servers.EnsureStarted()
     End Sub
 
-    ' The toolbox as the program opens it (its default instance, which the modules use too),
-    ' once its start-up checks have run and the start countdown is on.
+    ' The toolbox as the program opens it (its default instance, which the modules use too), with
+    ' no BackupConfig cached by an earlier test, as in a new process, once its start-up checks have
+    ' run and the start countdown is on.
     Friend Shared Function OpenToolbox() As frmToolbox
         Servers.EnsureStarted()
+        ForgetBackupConfig()
         Dim frm = SyneTec.My.MyProject.Forms.frmToolbox
         frm.Show()
         Dim fLoaded = GetType(frmToolbox).GetField("bLoaded", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
@@ -33,6 +35,10 @@ Public Class ToolboxTests
         If frm.TimerStart.Enabled Then PressStartStop(frm)
         frm.Close()
         SyneTec.My.MyProject.Forms.frmToolbox = Nothing
+        ForgetBackupConfig()
+    End Sub
+
+    Private Shared Sub ForgetBackupConfig()
         GetType(BackupConfig).GetField("_BackupConfig", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
     End Sub
 
